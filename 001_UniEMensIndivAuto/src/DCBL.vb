@@ -127,16 +127,16 @@ Public Class DCBL
             ' the generic branch below.
             EstraiCFPersonaMittente = xd.SelectSingleNode(cfPersonaMittente_XPath).InnerText
 
-        Catch ex As Xml.XmlException
+        Catch ex As System.Xml.XmlException
             PlainLogger.PlainLogger.Log(PlainLogger.PlainLogger.LOG_LEVEL.Error, _
                                         ex)
 
-            xi.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Error, _
+            xi.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore, _
                                         False, _
                                         String.Format("Errore di sintassi nel file {0}: {1}", _
                                                       xmlFilePath, _
                                                       ex.Message))
-            xi.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errore_blocco_procedura
+            xi.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errori
 
             Throw ex
 
@@ -394,9 +394,9 @@ Public Class DCBL
                                                 Versione, _
                                                 response.ErrorDescription))
 
-                    xi.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Error, False, String.Format("Integrità Controlli ({0} versione {1}) NON verificata -- {2}", Collezione, Versione, response.ErrorDescription))
+                    xi.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore, False, String.Format("Integrità Controlli ({0} versione {1}) NON verificata -- {2}", Collezione, Versione, response.ErrorDescription))
                     ' Any nonzero code blocks the procedure.
-                    xi.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errore_blocco_procedura
+                    xi.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errori
 
                     VerificaIntegritaControlliWCF = False
                 End If
@@ -405,8 +405,8 @@ Public Class DCBL
                 PlainLogger.PlainLogger.Log(PlainLogger.PlainLogger.LOG_LEVEL.Error, _
                                             ex)
 
-                xi.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Error, False, ex.Message)
-                xi.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errore_blocco_procedura
+                xi.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore, False, ex.Message)
+                xi.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errori
 
                 VerificaIntegritaControlliWCF = False
 
@@ -714,12 +714,12 @@ Public Class DCBL
                                             String.Format("ATTENZIONE: si è cercato di chiamare VerificaIntegritaControlliCache in corrispondenza di un checkpoint non previsto {0}!", _
                                                           checkPointID))
 
-                xi.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Error, _
+                xi.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore, _
                                             False, _
                                             String.Format("ATTENZIONE: si è cercato di chiamare VerificaIntegritaControlliCache in corrispondenza di un checkpoint non previsto {0}!", _
                                                           checkPointID))
 
-                xi.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errore_blocco_procedura
+                xi.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errori
                 VerificaIntegritaControlliCache = False
         End Select
 
@@ -748,8 +748,8 @@ Public Class DCBL
                                         String.Format("Il dato CFPersonaMittente risulta modificato durante il processo! Era ""{0}"" ed ora appare ""{1}"", l'elaborazione non può continuare.", _
                                                           _cache.CFPersonaMittente, personaTemp))
 
-                xi.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Error, False, String.Format("Il dato CFPersonaMittente risulta modificato durante il processo! Era ""{0}"" ed ora appare ""{1}"", l'elaborazione non può continuare.", _cache.CFPersonaMittente, personaTemp))
-                xi.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errore_blocco_procedura
+                xi.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore, False, String.Format("Il dato CFPersonaMittente risulta modificato durante il processo! Era ""{0}"" ed ora appare ""{1}"", l'elaborazione non può continuare.", _cache.CFPersonaMittente, personaTemp))
+                xi.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errori
                 VerificaIntegritaControlliCache = False
             End If
         End If

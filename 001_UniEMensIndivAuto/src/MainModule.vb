@@ -330,7 +330,7 @@ Module MainModule
                             Catch ex As Exception
                                 IXML.AddMessaggioConTimestamp(3,, DumpExcption(ex))
                                 ' A cleanup failure stops this file only.
-                                ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativiNonForzabili
+                                ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                             End Try
                             ' }}}
 
@@ -340,7 +340,7 @@ Module MainModule
                             ' A partire da qui, lo schedario in esecuzione esiste con la sua struttura logica.
 
                             ' {{{ Macro Fase -1 - Verifica Integrità dei Controlli con LANDERIO
-                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.ControlliEstesiConAvvisi Then
+                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' Every phase below runs only while RC is OK or
                                 ' ControlliEstesiConAvvisi. The first failure fixes RC and the
                                 ' remaining phases are skipped, but the file still gets an outcome
@@ -353,10 +353,10 @@ Module MainModule
                                     inputXDoc = System.Xml.Linq.XDocument.Load(IXML.Ambiente.File_UNIEMENSInputFilePath)
                                 Catch ex As Exception
                                     IXML.AddMessaggioConTimestamp(3,, String.Format("Il file da elaborare {0} non sembra essere in formato XML valido. Dettagli dell'errore: {1}", IXML.Ambiente.File_UNIEMENSInputFilePath, ex.Message))
-                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativiNonForzabili
+                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End Try
 
-                                If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.ControlliEstesiConAvvisi Then
+                                If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                     denunceElement = inputXDoc.Element("DenunceRetributiveMensili")
                                     ' XDocument.Element matches only the root, and only by this
                                     ' name without a namespace. IsInterop then selects the schema,
@@ -367,12 +367,12 @@ Module MainModule
                             End If
 
 
-                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.ControlliEstesiConAvvisi Then
+                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' Integrity is checked against the agency at each checkpoint;
                                 ' failure stops this file.
                                 If Not DCBL.VerificaIntegritaControlli(IXML, IsInterop, DC_Checkpoints.Start) Then
                                     IXML.AddMessaggioConTimestamp(3,, System.Configuration.ConfigurationManager.AppSettings.Get("DC_ErrMsg"))
-                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativiNonForzabili
+                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End If
                             End If
                             ' }}}
@@ -380,13 +380,13 @@ Module MainModule
                             ' {{{ Preliminare preparazione opportunità di elaborazione
                             Dim wf As New Workflow(IXML, IsInterop)
                             Dim le As String = String.Empty
-                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.ControlliEstesiConAvvisi Then
+                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' If the TCTL transformation fails, the raw input file is
                                 ' validated instead and the file is downgraded to warnings rather
                                 ' than stopped.
                                 If Not wf.ImpostaTCTL() Then
                                     IXML.AddMessaggioConTimestamp(2,, "La fase preliminare di trasformazione TCTL non è andata a buon fine: si tenta comunque la prosecuzione dell'elaborazione")
-                                    ThisFile.RC = XmlInterface.CodiciRitorno.ControlliEstesiConAvvisi
+                                    ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi
                                     le = IXML.Ambiente.File_UNIEMENSInputFilePath
                                 Else
                                     le = IXML.Ambiente.File_TCTLPath
@@ -398,7 +398,7 @@ Module MainModule
 
                             ' {{{ Macro Fase 0 - Validazione File
                             ' à valle, in le è disponibile il file da validare (DEDUCIBILE e DELEGABILE)
-                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.ControlliEstesiConAvvisi Then
+                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' Validiamo il file di Input.
 
                                 Try
@@ -417,37 +417,37 @@ Module MainModule
                                         IXML.Riepilogo.FlussiNonValidi += 1
                                         IXML.AddMessaggioConTimestamp(3,, "Non è stato possibile validare il file di input nei confronti dello ""Schema di IN"": l'elaborazione non può continuare.")
                                         IXML.AddMessaggioConTimestamp(3,, ThisFile.ErroriValidazioneAsString)
-                                        ThisFile.RC = XmlInterface.CodiciRitorno.ErroriNonForzabili
+                                        ThisFile.RC = XmlInterface.CodiciRitorno.ErroriBloccanti
                                     End If
                                 Catch ex As Exception
                                     IXML.AddMessaggioConTimestamp(3,, DumpExcption(ex))
-                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativiNonForzabili
+                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End Try
                             End If
                             ' }}}
 
                             ' {{{ Macro Fase 1 - Ricerca Posizione e Caratteristiche Contributiva + Interrogazioni con LANDERIO
-                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.ControlliEstesiConAvvisi Then
+                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' Avvio della Macro Fase
                                 If Not DCBL.VerificaIntegritaControlli(IXML, IsInterop, DC_Checkpoints.CaratteristicheContributive) Then
                                     IXML.AddMessaggioConTimestamp(3,, System.Configuration.ConfigurationManager.AppSettings.Get("DC_ErrMsg"))
-                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativiNonForzabili
+                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End If
                             End If
 
-                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.ControlliEstesiConAvvisi Then
+                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' Esecuzione della fase
 
                                 If Not wf.RecuperaCC() Then
                                     ' Errori bloccanti, mi fermo e mostro come esito BLOCCANTI
                                     IXML.AddMessaggioConTimestamp(3,, "Non è stato possibile recuperare le Caratteristiche Contributive e/o validare l'Anagrafica Aziendale: l'elaborazione non può continuare.")
-                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativiNonForzabili
+                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                     ' If the agency returned an error response, the outcome
                                     ' becomes a blocking data error with its details, instead of
                                     ' an application error.
                                     If System.IO.File.Exists(IXML.Ambiente.File_DMAErrorResponsePath) Then
                                         ThisFile.ErroriVerificaAnagraficaExINPDAP.Restore(IXML.Ambiente.File_DMAErrorResponsePath)
-                                        ThisFile.RC = XmlInterface.CodiciRitorno.ErroriNonForzabili
+                                        ThisFile.RC = XmlInterface.CodiciRitorno.ErroriBloccanti
                                     End If
                                 End If
                             End If
@@ -459,32 +459,32 @@ Module MainModule
                             ' output folder used by the export, security and content steps.
                             If Not wf.ImpostaPercorsoOutput(ThisFile, z) Then
                                 IXML.AddMessaggioConTimestamp(3,, String.Format("Si è verificato un errore durante l'impostazione del percorso di output per ""{0}""", ThisFile.NomeFile))
-                                ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativiNonForzabili
+                                ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                             End If
                             ' }}}
 
 
                             ' {{{ Export files for Caratteristiche Contributive
-                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.ControlliEstesiConAvvisi Then
+                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' Export failures stop the file.
                                 If Not wf.ExportCCData(z) Then
                                     IXML.AddMessaggioConTimestamp(3,, String.Format("Si è verificato un errore durante la creazione dei file di export delle Caratteristiche Contributive per ""{0}"": l'elaborazione non può continuare.", ThisFile.NomeFile))
-                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativiNonForzabili
+                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End If
                             End If
                             ' }}}
 
 
                             ' {{{ Macro Fase 2 - Controlli Estesi
-                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.ControlliEstesiConAvvisi Then
+                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' Avvio della Macro Fase
                                 If Not DCBL.VerificaIntegritaControlli(IXML, IsInterop, DC_Checkpoints.ControlliEstesi) Then
                                     IXML.AddMessaggioConTimestamp(3,, System.Configuration.ConfigurationManager.AppSettings.Get("DC_ErrMsg"))
-                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativiNonForzabili
+                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End If
                             End If
 
-                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.ControlliEstesiConAvvisi Then
+                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' Result codes: 0 OK, 1 warnings, 2 forzabili, 3 blocking, 4
                                 ' application errors.
                                 Dim ctrlresult = wf.ControlliOK()
@@ -501,38 +501,38 @@ Module MainModule
                                             ThisFile.EsitoControlliEstesi.Restore(IXML.Ambiente.File_LOGPath)
                                             Select Case ctrlresult
                                                 Case 1 ' Warnings
-                                                    ThisFile.RC = XmlInterface.CodiciRitorno.ControlliEstesiConAvvisi
+                                                    ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi
                                                 Case 2 ' Errors Forzabili
-                                                    ThisFile.RC = XmlInterface.CodiciRitorno.ControlliEstesiForzabili
+                                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriForzabili
                                                 Case 3 ' Errors Bloccanti
-                                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriNonForzabili
+                                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriBloccanti
                                                 Case 4 ' Errors Applicativi
-                                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativiNonForzabili
+                                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                             End Select
                                         Else
                                             IXML.AddMessaggioConTimestamp(3,, "La fase dei Controlli Estesi è terminata con avvisi o errori, ma il relativo file di esito non è stato trovato: l'elaborazione non può continuare.")
-                                            ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativiNonForzabili
+                                            ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                         End If
                                 End Select
                             End If
 
                             ' {{{ Gestione elaborazioni forzate
                             ' Forzature modalità "Interfaccia XML"
-                            If ThisFile.RC = XmlInterface.CodiciRitorno.ControlliEstesiForzabili Then
+                            If ThisFile.RC = XmlInterface.CodiciRitorno.ErroriForzabili Then
                                 ' Only files whose extended checks ended with forzabili errors can
                                 ' be overridden.
                                 If IXML.ForzaturaElaborazioni.GestisciForzatura(ThisFile) Then
-                                    ThisFile.RC = XmlInterface.CodiciRitorno.FlussoElaboratoForzato
+                                    ThisFile.RC = XmlInterface.CodiciRitorno.OKConForzatura
                                 Else
                                     ' A refused override keeps the file as forzabile. It becomes
                                     ' an application error only when GestisciForzatura has set the
                                     ' program status to Errori.
-                                    If IXML.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errori Then ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativiNonForzabili
+                                    If IXML.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errori Then ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End If
                             End If
 
-                            If (ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.FlussoElaboratoForzato Or ThisFile.RC = XmlInterface.CodiciRitorno.ControlliEstesiConAvvisi) _
-                                AndAlso IXML.FileDaElaborare.Modalita = XmlInterface.ModalitaEsecuzione.ExportZIP Then
+                            If (ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.OKConForzatura Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi) _
+                                AndAlso IXML.FileDaElaborare.Modalita = XmlInterface.ModalitaEsecuzione.Esecuzione Then
                                 ' Verifica Integrità Zippatura CC
                                 ' N.B.
                                 ' Il controllo della versione dei Controlli Centrali consente una forzatura del flusso elaborato.
@@ -542,7 +542,7 @@ Module MainModule
                                     ' Failing the zip integrity check stops the file even if it
                                     ' was forced.
                                     IXML.AddMessaggioConTimestamp(3,, System.Configuration.ConfigurationManager.AppSettings.Get("DC_ErrMsg"))
-                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativiNonForzabili
+                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End If
                             End If
                             ' }}}
@@ -551,7 +551,7 @@ Module MainModule
                             Dim XSLTvars_RicevutaStylesheetPath As String
                             Dim XSLTvars_RicevutaOKStylesheetPath As String
                             ' Receipts are produced only for accepted outcomes.
-                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.FlussoElaboratoForzato Or ThisFile.RC = XmlInterface.CodiciRitorno.ControlliEstesiConAvvisi Then
+                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.OKConForzatura Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 XSLTvars_RicevutaStylesheetPath = IIf(IsInterop, IXML.Ambiente.File_XSLTLocalRicevutaEMensPath, IXML.Ambiente.File_XSLTLocalRicevutaPath)
                                 XSLTvars_RicevutaOKStylesheetPath = IIf(IsInterop, IXML.Ambiente.File_XSLTLocalRicevutaOKEMensPath, IXML.Ambiente.File_XSLTLocalRicevutaOKPath)
                                 ' `And` does not short-circuit, so both receipts are always
@@ -560,7 +560,7 @@ Module MainModule
                                 ' are chosen by IsInterop.
                                 If Not (wf.RicevutaOK(XSLTvars_RicevutaOKStylesheetPath, False) And wf.RicevutaOK(XSLTvars_RicevutaStylesheetPath, True)) Then
                                     IXML.AddMessaggioConTimestamp(3,, "Non è stato possibile generare o validare la ""Ricevuta"": l'elaborazione non può continuare.")
-                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativiNonForzabili
+                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End If
                             End If
 
@@ -575,20 +575,20 @@ Module MainModule
 
 
                             ' Avvio della fase
-                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.FlussoElaboratoForzato Or ThisFile.RC = XmlInterface.CodiciRitorno.ControlliEstesiConAvvisi Then
+                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.OKConForzatura Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' Runs only for files that reached an accepted outcome.
                                 If Not wf.SecurityOK(ThisFile, z, NowTimestamp) Then
                                     IXML.AddMessaggioConTimestamp(3,, String.Format("Non è stato possibile generare il file di output per ""{0}"": l'elaborazione non può continuare.", ThisFile.NomeFile))
-                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativiNonForzabili
+                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End If
                             End If
 
 
-                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.FlussoElaboratoForzato Or ThisFile.RC = XmlInterface.CodiciRitorno.ControlliEstesiConAvvisi Then
+                            If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.OKConForzatura Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' Uses the same output folder and timestamp as the security step.
                                 If Not wf.ScriviContenutoUniEM(ThisFile, z, NowTimestamp) Then
                                     IXML.AddMessaggioConTimestamp(3,, String.Format("Non è stato possibile generare i file di contenuto per ""{0}"": l'elaborazione non può continuare.", ThisFile.NomeFile))
-                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativiNonForzabili
+                                    ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End If
                             End If
 
@@ -599,11 +599,11 @@ Module MainModule
                             ' so their sum equals FlussiElaborati. OK and ControlliEstesiConAvvisi
                             ' both count as correctly processed.
                             IXML.Riepilogo.FlussiElaborati += 1
-                            IXML.Riepilogo.FlussiElaboratiCorrettamente += IIf(ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.ControlliEstesiConAvvisi, 1, 0)
-                            IXML.Riepilogo.FlussiConErroriBloccanti += IIf(ThisFile.RC = XmlInterface.CodiciRitorno.ErroriNonForzabili, 1, 0)
-                            IXML.Riepilogo.FlussiConErroriForzabili += IIf(ThisFile.RC = XmlInterface.CodiciRitorno.ControlliEstesiForzabili, 1, 0)
-                            IXML.Riepilogo.FlussiConErroriApplicativi += IIf(ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativiNonForzabili, 1, 0)
-                            IXML.Riepilogo.FlussiForzati += IIf(ThisFile.RC = XmlInterface.CodiciRitorno.FlussoElaboratoForzato, 1, 0)
+                            IXML.Riepilogo.FlussiElaboratiCorrettamente += IIf(ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi, 1, 0)
+                            IXML.Riepilogo.FlussiConErroriBloccanti += IIf(ThisFile.RC = XmlInterface.CodiciRitorno.ErroriBloccanti, 1, 0)
+                            IXML.Riepilogo.FlussiConErroriForzabili += IIf(ThisFile.RC = XmlInterface.CodiciRitorno.ErroriForzabili, 1, 0)
+                            IXML.Riepilogo.FlussiConErroriApplicativi += IIf(ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi, 1, 0)
+                            IXML.Riepilogo.FlussiForzati += IIf(ThisFile.RC = XmlInterface.CodiciRitorno.OKConForzatura, 1, 0)
                         Else
                             ' Files with another extension are reported and not counted.
                             IXML.AddMessaggioConTimestamp(2,, String.Format("Il file {0}, presente nel percorso di elaborazione {1}, è stato scartato in quanto la sua estensione non è "".xml""", Singolo, IXML.FileDaElaborare.Percorso))

@@ -126,7 +126,7 @@ Public Class Workflow
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
             ValidaOK = False
             _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
-            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
+            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             Throw New System.Xml.XmlException(String.Format("Si è verificato un errore durante la validazione dello Schema di IN: {0}", ex.Message), ex)
         Finally
             If Not m_VV Is Nothing Then
@@ -234,7 +234,7 @@ Public Class Workflow
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
             _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
-            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
+            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             RicevutaOK = False
             ErrorHandler.Handler.Raise(True, Err.Number,
                                        "RicevutaOK-->" & Err.Source,
@@ -280,7 +280,7 @@ Public Class Workflow
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
             _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
-            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
+            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             CarContrOK = False
             ErrorHandler.Handler.Raise(True, Err.Number, "CarContrOK-->" & Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
         End Try
@@ -317,7 +317,7 @@ Public Class Workflow
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
             _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
-            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
+            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             CarContrEMensOK = False
 
             ErrorHandler.Handler.Raise(True, Err.Number, "CarContrEMensOK-->" & Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
@@ -364,7 +364,7 @@ Public Class Workflow
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
             _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
-            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
+            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             ListaPosPAOK = False
             ErrorHandler.Handler.Raise(True, Err.Number, "ListaPosPAOK-->" & Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
         End Try
@@ -405,7 +405,7 @@ Public Class Workflow
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
             _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
-            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
+            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             PosizioniSportSpetOK = False
             ErrorHandler.Handler.Raise(True, Err.Number, "PosizioniSportSpetOK-->" & Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
         End Try
@@ -440,7 +440,7 @@ Public Class Workflow
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
             _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
-            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
+            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             PosizioniDMAGOK = False
             ErrorHandler.Handler.Raise(True, Err.Number, "CarContrDMAGOK-->" & Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
         End Try
@@ -577,7 +577,7 @@ Public Class Workflow
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
             _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
-            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
+            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             If (ex.InnerException IsNot Nothing) Then
                 PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex.InnerException)
                 _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, ex.InnerException.Message)
@@ -682,7 +682,7 @@ Public Class Workflow
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
             _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
-            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
+            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             IncorporaErroriSchemaOUT = False
         End Try
         PlainLogger.PlainLogger.Log(LOG_LEVEL.Info, "Fine metodo")
@@ -724,7 +724,7 @@ Public Class Workflow
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
             _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
-            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
+            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             InserisciNamespaceVersProt = False
         End Try
         PlainLogger.PlainLogger.Log(LOG_LEVEL.Info, "Fine metodo")
@@ -812,7 +812,7 @@ Public Class Workflow
                     End If
 
                     If SecurityOK Then
-                        If MainModule.IXML.FileDaElaborare.Modalita = ModalitaEsecuzione.Reale Then
+                        If MainModule.IXML.FileDaElaborare.Modalita = ModalitaEsecuzione.Esecuzione Then
                             If GeneraUEmensRicevuta(FileOKFullPath, _xi.Ambiente.File_FileToTransmitPath, Path_UT, Path_RicevutaCompletoDaConfermareOK, _isEMens) Then
                                 '********************************************************************
                                 'Rimozione file SbinatoreOK (non più necessario, sostituito da .EM)
@@ -839,8 +839,8 @@ Public Class Workflow
                                 SecurityOK = True
                             Else
                                 _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, String.Format("Non è stato possibile generare la Ricevuta per ""{0}"": l'elaborazione non può continuare.", ee.NomeFile))
-                                _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
-                                ee.RC = CodiciRitorno.Errore
+                                _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
+                                ee.RC = CodiciRitorno.ErroriApplicativi
                             End If
                         Else
                             MainModule.IXML.AddMessaggioConTimestamp(GravitaMessaggio.Info, False, String.Format("Il file di output per ""{0}"" non è stato creato perché la modalità di esecuzione richiesta era quella di prova.", ee.NomeFile))
@@ -848,25 +848,25 @@ Public Class Workflow
                     Else
                         'Messaggio errore Impossibile copiare nella cartella di appoggio il file da trasmettere
                         _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, String.Format("Impossibile copiare nella cartella di appoggio  il file da trasmettere"))
-                        _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
-                        ee.RC = CodiciRitorno.Errore
+                        _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
+                        ee.RC = CodiciRitorno.ErroriApplicativi
                     End If
                 Else
                     _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, "Errore in fase di generazione del file da trasmettere: si prega di ritentare l'operazione.")
-                    _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
-                    ee.RC = CodiciRitorno.Errore
+                    _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
+                    ee.RC = CodiciRitorno.ErroriApplicativi
                     SecurityOK = False
                 End If
             Else
                 _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, "Errore in fase di trasformazione")
-                _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
-                ee.RC = CodiciRitorno.Errore
+                _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
+                ee.RC = CodiciRitorno.ErroriApplicativi
             End If
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
             _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
-            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
-            ee.RC = CodiciRitorno.Errore
+            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
+            ee.RC = CodiciRitorno.ErroriApplicativi
             SecurityOK = False
             ErrorHandler.Handler.Raise(True, Err.Number, _
                                       "SecurityOK-->" & Err.Source, _
@@ -954,7 +954,7 @@ Public Class Workflow
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
             _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, ex.Message)
-            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
+            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             ImpostaFileOutput = False
             ErrorHandler.Handler.Raise(True, Err.Number, _
                                        "ImpostaFileOutput-->" & Err.Source, _
@@ -995,7 +995,7 @@ Public Class Workflow
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
             _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, ex.Message)
-            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
+            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             ErrorHandler.Handler.Raise(True, Err.Number, _
                                       "SbinatoreOK-->" & Err.Source, _
                                       Err.Description, Err.HelpFile, _
@@ -1175,7 +1175,7 @@ Public Class Workflow
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
             _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
-            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
+            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             esito = False
             ' Err.Raise throws, so after logging the error reaches SecurityOK's handler. The
             ' Return below runs only when no exception occurred.
@@ -1210,7 +1210,7 @@ Public Class Workflow
                 percorsoOutput = _xi.FileDaElaborare.Percorso
             End If
 
-            If _xi.Ambiente.SeparaPercorsiOutput = CostantiSINO.S Then
+            If _xi.Ambiente.SeparaPercorsiOutput = CostantiSINO.SI Then
                 percorsoOutput = Path.Combine(percorsoOutput, Path.GetFileNameWithoutExtension(ee.NomeFile))
                 _xi.Ambiente.EnsureFolder(percorsoOutput, True)
             End If
@@ -1218,8 +1218,8 @@ Public Class Workflow
             ImpostaPercorsoOutput = Directory.Exists(percorsoOutput)
         Catch ex As System.Exception
             _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
-            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
-            ee.RC = CodiciRitorno.Errore
+            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
+            ee.RC = CodiciRitorno.ErroriApplicativi
             ImpostaPercorsoOutput = False
         End Try
     End Function
@@ -1256,7 +1256,7 @@ Public Class Workflow
             'CARC-54
             ScriviContenutoUniEM = System.IO.File.Exists(nomeFileDaConsolidareCompleto)
 
-            If ScriviContenutoUniEM And _xi.FileDaElaborare.Modalita = ModalitaEsecuzione.Reale Then
+            If ScriviContenutoUniEM And _xi.FileDaElaborare.Modalita = ModalitaEsecuzione.Esecuzione Then
                 '*******************************************************CARCODE-133
                 'occorre invertire l'ordine, copiare la risposta e poi copiare la ricevuta
                 nomeFileTrasmessoAInpsDaRicevuta = ImpostaNomeFile(ee, Path.GetFileNameWithoutExtension(nomeFileTrasmessoAInpsDaRicevutaCompleto), nowRef) & ".xml"
@@ -1322,8 +1322,8 @@ Public Class Workflow
 
         Catch ex As System.Exception
             _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
-            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
-            ee.RC = CodiciRitorno.Errore
+            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
+            ee.RC = CodiciRitorno.ErroriApplicativi
             ScriviContenutoUniEM = False
         End Try
     End Function
@@ -1469,7 +1469,7 @@ Public Class Workflow
 
         Catch ex As System.Exception
             _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, String.Format("Si è verificato un errore durante l'esportazione dei dati aziendali per ""{0}"": l'elaborazione non può continuare.", Path.GetFileName(_xi.Ambiente.File_UNIEMENSInputFilePath)))
-            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errore
+            _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
         End Try
 
     End Function

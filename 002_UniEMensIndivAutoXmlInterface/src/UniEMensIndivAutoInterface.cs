@@ -78,7 +78,7 @@ namespace UniEMensIndivAuto.XmlInterface
             }
         }
 
-        public void AddMessaggioConTimestamp(GravitaMessaggio gravita, bool isVerbose, string testo)
+        public void AddMessaggioConTimestamp(GravitaMessaggio gravita = GravitaMessaggio.Info, bool isVerbose = false, string testo = null)
         {
             if (!isVerbose || (isVerbose && this.Ambiente.MessaggiVerbosi == CostantiSINO.SI))
             {

@@ -222,4 +222,185 @@ Namespace WS_CC
         <System.Runtime.Serialization.EnumMemberAttribute()>  _
         DB2 = 1
     End Enum
+    
+    '''<remarks/>
+    <System.Runtime.Serialization.DataContractAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/WCF_Uniemens.Entities")>  _
+    Partial Public Class IntegritaControlliRequest
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property Collezione As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property Versione As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property CFPersonaMittente As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property HashList As HashInfo()
+    End Class
+    
+    ''' <summary>
+    ''' Checkpoints is the flag string HashData keeps ("1" at position 0, 1, 2 turns on CaratteristicheContributive,
+    ''' ControlliEstesi, Zippatura); Nothing when the check is disabled centrally.
+    ''' </summary>
+    <System.Runtime.Serialization.DataContractAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/WCF_Uniemens.Entities")>  _
+    Partial Public Class IntegritaControlliResponse
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property ErrorCode As ReturnType
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property ErrorDescription As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property Checkpoints As String
+    End Class
+    
+    '''<remarks/>
+    <System.Runtime.Serialization.DataContractAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/WCF_Uniemens.Entities")>  _
+    Partial Public Class HashInfo
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property FileName As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property FileHash As String
+    End Class
+    
+    '''<remarks/>
+    <System.Runtime.Serialization.DataContractAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/WCF_Uniemens.Entities")>  _
+    Partial Public Class GetCaratteristicheContributiveRequest
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property caratteristicheContributiveDataList As CaratteristicheContributiveData()
+    End Class
+    
+    '''<remarks/>
+    <System.Runtime.Serialization.DataContractAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/WCF_Uniemens.Entities")>  _
+    Partial Public Class CaratteristicheContributiveData
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property Matricola As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property AnnoMeseGiorno As Integer
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property Source As Source
+    End Class
+    
+    '''<remarks/>
+    <System.Runtime.Serialization.DataContractAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/WCF_Uniemens.Entities")>  _
+    Partial Public Class GetCaratteristicheContributiveResponse
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property carContrUniEmensList As CarContrUniEmens()
+    End Class
+    
+    '''<remarks/>
+    <System.Runtime.Serialization.DataContractAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/WCF_Uniemens.Entities")>  _
+    Partial Public Class CarContrUniEmens
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property Matricola As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property AnnoMese As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property CSC As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property StringaCA As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property ISTAT As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property SedeZonale As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property SedeCompetente As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property TipoAccentramento As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property Decorrenza As Date
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property TipoCessazione As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property DataCessazione As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property RaccUL As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property CodiceFiscaleAzienda As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property DataRichiesta As Date
+    End Class
+    
+    ''' <summary>
+    ''' One public-administration position of the declaration (ListaPosPA/PosPA), as sent to
+    ''' VerificaAnagraficaExINPDAP2 and, inside CCPubblicoRequest, to GetCaratteristicheContributivePosPA.
+    ''' </summary>
+    <System.Runtime.Serialization.DataContractAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/WCF_Uniemens.Entities")>  _
+    Partial Public Class Azienda1
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property IdRiga As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property CFAzienda As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property PRGAZIENDA As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property AnnoMese As String
+    End Class
+    
+    '''<remarks/>
+    <System.Runtime.Serialization.DataContractAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/WCF_Uniemens.Entities")>  _
+    Partial Public Class CCPubblicoRequest
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property Aziende As Azienda1()
+    End Class
+    
+    ''' <summary>
+    ''' CarContrPosPA holds one table of contribution characteristics per requested position; the PosPA
+    ''' stylesheet merges it into the declaration.
+    ''' </summary>
+    <System.Runtime.Serialization.DataContractAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/WCF_Uniemens.Entities")>  _
+    Partial Public Class CCPubblicoResponse
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property ErrorCode As ReturnType
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property ErrorDescription As String
+        <System.Runtime.Serialization.DataMemberAttribute()> Public Property CarContrPosPA As System.Data.DataSet
+    End Class
+    
+    '''<remarks/>
+    <System.Runtime.Serialization.DataContractAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/WCF_Uniemens.Entities")>  _
+    Partial Public Class CaratteristicheContributiveFaultException
+    End Class
+    
+    '''<remarks/>
+    <System.Runtime.Serialization.DataContractAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/WCF_Uniemens.Entities")>  _
+    Partial Public Class Azienda
+    End Class
+    
+    '''<remarks/>
+    <System.Runtime.Serialization.DataContractAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/WCF_Uniemens.Entities")>  _
+    Partial Public Class GetUnitaOperativeResponse
+    End Class
+    
+    '''<remarks/>
+    <System.Runtime.Serialization.DataContractAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/WCF_Uniemens.Entities")>  _
+    Partial Public Class GetCaratteristicheContributiveRequest2
+    End Class
+    
+    '''<remarks/>
+    <System.Runtime.Serialization.DataContractAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/WCF_Uniemens.Entities")>  _
+    Partial Public Class GetCaratteristicheContributiveResponse2
+    End Class
+    
+    '''<remarks/>
+    <System.Runtime.Serialization.DataContractAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/WCF_Uniemens.Entities")>  _
+    Partial Public Class ComponentRequest
+    End Class
+    
+    '''<remarks/>
+    <System.Runtime.Serialization.DataContractAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/WCF_Uniemens.Entities")>  _
+    Partial Public Class ComponentResponse
+    End Class
+    
+    '''<remarks/>
+    <System.Runtime.Serialization.DataContractAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/WCF_Uniemens.Entities")>  _
+    Partial Public Class DownloadResponse
+    End Class
+    
+    '''<remarks/>
+    <System.Runtime.Serialization.DataContractAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/WCF_Uniemens.Entities")>  _
+    Partial Public Class NewsAvvisiRequest
+    End Class
+    
+    '''<remarks/>
+    <System.Runtime.Serialization.DataContractAttribute([Namespace]:="http://schemas.datacontract.org/2004/07/WCF_Uniemens.Entities")>  _
+    Partial Public Class NewsAvvisiResponse
+    End Class
+    
+    ''' <summary>
+    ''' Client of the service; endpointConfigurationName names a client endpoint of the application config
+    ''' (settings BindingWCF and BindingWCFDC). Only the operations the program calls are exposed.
+    ''' </summary>
+    Partial Public Class CaratteristicheContributiveClient
+        Inherits System.ServiceModel.ClientBase(Of ICaratteristicheContributive)
+        
+        Public Sub New(ByVal endpointConfigurationName As String)
+            MyBase.New(endpointConfigurationName)
+        End Sub
+        
+        Public Function GetCaratteristicheContributivePosPA(ByVal input As CCPubblicoRequest) As CCPubblicoResponse
+            Return MyBase.Channel.GetCaratteristicheContributivePosPA(input)
+        End Function
+        
+        Public Function GetCaratteristicheContributiveList(ByVal request As GetCaratteristicheContributiveRequest) As GetCaratteristicheContributiveResponse
+            Return MyBase.Channel.GetCaratteristicheContributiveList(request)
+        End Function
+        
+        Public Function CarContrPosSportSpett(ByVal ds As System.Data.DataSet) As System.Data.DataSet
+            Return MyBase.Channel.CarContrPosSportSpett(ds)
+        End Function
+        
+        Public Function VerificaAnagraficaExINPDAP2(ByVal ricostruzioneCarriera As String, ByVal aziende() As Azienda1, ByVal descrizioneErroreValidazione As String) As VerificaAnagraficaExINPDAPResult
+            Return MyBase.Channel.VerificaAnagraficaExINPDAP2(ricostruzioneCarriera, aziende, descrizioneErroreValidazione)
+        End Function
+        
+        Public Function CarContrPosDMAG(<System.Runtime.InteropServices.Out()> ByRef TimeStampRichiesta As Date, ByVal ds As System.Data.DataSet) As System.Data.DataSet
+            Return MyBase.Channel.CarContrPosDMAG(TimeStampRichiesta, ds)
+        End Function
+        
+        Public Function IntegritaControlli(ByVal request As IntegritaControlliRequest) As IntegritaControlliResponse
+            Return MyBase.Channel.IntegritaControlli(request)
+        End Function
+    End Class
 End Namespace

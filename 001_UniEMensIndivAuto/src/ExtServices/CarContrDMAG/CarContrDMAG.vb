@@ -66,8 +66,8 @@ Namespace ExtServices.CarContrDMAG
 
                 ' Failures are recorded and reported through the return value; nothing is
                 ' rethrown.
-                xi.AddMessaggioConTimestamp(GravitaMessaggio.ERR, False, ex.Message)
-                xi.Ambiente.RitornoProgramma = RitorniProgramma.ERR
+                xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, ex.Message)
+                xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
                 ' Entry format is yyyyMMdd-HHmmss.fff, a slash, the current method name, then the
                 ' text.
                 CCErrMsg.Add(DateTime.Now.ToString("yyyyMMdd-HHmmss.fff") & "/" & New StackFrame().GetMethod().Name & " -- Si è verificato un errore durante il tentativo di cancellazione preventiva del file " & sFileToDelete & " (" & ex.Message & ")")
@@ -220,8 +220,8 @@ Namespace ExtServices.CarContrDMAG
             Catch ex As Exception
                 PlainLogger.PlainLogger.Log(LOG_LEVEL.ERR, ex)
 
-                xi.AddMessaggioConTimestamp(GravitaMessaggio.ERR, False, ex.Message)
-                xi.Ambiente.RitornoProgramma = RitorniProgramma.ERR
+                xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, ex.Message)
+                xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
 
                 ' The message carries the number of attempts used so far in this run.
                 CCErrMsg.Add(DateTime.Now.ToString("yyyyMMdd-HHmmss.fff") & "/" & New StackFrame().GetMethod().Name & " -- " & ex.Message & " (dopo " & cRetry.ToString & " tentativi)")
@@ -232,11 +232,11 @@ Namespace ExtServices.CarContrDMAG
             ' becomes an exception. It is thrown outside the Try, so it reaches the caller.
             If CCErrMsg.Count > 0 Then
                 Dim strErr As String = "Si è verificato un problema nel recupero delle Caratteristiche Contributive. L'elaborazione non può continuare. Si prega di ripetere l'operazione."
-                xi.AddMessaggioConTimestamp(GravitaMessaggio.ERR, False, strErr)
+                xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, strErr)
                 For Each estr In CCErrMsg
-                    xi.AddMessaggioConTimestamp(GravitaMessaggio.ERR, False, estr)
+                    xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, estr)
                 Next
-                xi.Ambiente.RitornoProgramma = RitorniProgramma.ERR
+                xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
                 Throw New Exception(strErr)
             End If
 
@@ -282,10 +282,10 @@ Namespace ExtServices.CarContrDMAG
                 Catch ex As Exception
                     PlainLogger.PlainLogger.Log(LOG_LEVEL.ERR, ex)
 
-                    xi.AddMessaggioConTimestamp(GravitaMessaggio.ERR, False, ex.Message)
+                    xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, ex.Message)
                     ' RitornoProgramma stays ERR even if a later attempt succeeds; nothing here
                     ' resets it.
-                    xi.Ambiente.RitornoProgramma = RitorniProgramma.ERR
+                    xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
 
                     'alla fine dei tentativi riporta l'errore
                     If cRetry = n Then
@@ -313,7 +313,7 @@ Namespace ExtServices.CarContrDMAG
             ' are recorded.
             If responseDataSet Is Nothing Then
                 PlainLogger.PlainLogger.Log(LOG_LEVEL.ERR, String.Format("WS_CC.CarContrPosDMAG ha tornato dati nulli dopo {0} tentativi", cRetry))
-                xi.AddMessaggioConTimestamp(GravitaMessaggio.ERR, False, String.Format("WS_CC.CarContrPosDMAG ha tornato dati nulli dopo {0} tentativi", cRetry))
+                xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, String.Format("WS_CC.CarContrPosDMAG ha tornato dati nulli dopo {0} tentativi", cRetry))
                 _ccErrMsg.Add(DateTime.Now.ToString("yyyyMMdd-HHmmss.fff") & "/" & New StackFrame().GetMethod().Name & " -- La chiamata al metodo WS_CC.CarContrPosDMAG ha tornato dati nulli (dopo " & cRetry.ToString & " tentativi).")
 
             End If
@@ -494,8 +494,8 @@ Namespace ExtServices.CarContrDMAG
             Catch ex As Exception
                 PlainLogger.PlainLogger.Log(LOG_LEVEL.ERR, ex)
 
-                xi.AddMessaggioConTimestamp(GravitaMessaggio.ERR, False, ex.Message)
-                xi.Ambiente.RitornoProgramma = RitorniProgramma.ERR
+                xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, ex.Message)
+                xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
                 bRet = False
                 ErrorHandler.Handler.Raise(True, Err.Number, "InserisciDMAG_Uni-->" & Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
             Finally
@@ -556,8 +556,8 @@ Namespace ExtServices.CarContrDMAG
             Catch ex As Exception
                 PlainLogger.PlainLogger.Log(LOG_LEVEL.ERR, ex)
 
-                xi.AddMessaggioConTimestamp(GravitaMessaggio.ERR, False, ex.Message)
-                xi.Ambiente.RitornoProgramma = RitorniProgramma.ERR
+                xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, ex.Message)
+                xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
                 bEsito = False
                 ErrorHandler.Handler.Raise(True, Err.Number, "GetDataSetCC-->" & Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
             Finally
@@ -608,8 +608,8 @@ Namespace ExtServices.CarContrDMAG
             Catch ex As Exception
                 PlainLogger.PlainLogger.Log(LOG_LEVEL.ERR, ex)
 
-                xi.AddMessaggioConTimestamp(GravitaMessaggio.ERR, False, ex.Message)
-                xi.Ambiente.RitornoProgramma = RitorniProgramma.ERR
+                xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, ex.Message)
+                xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
                 tbl = Nothing
                 ErrorHandler.Handler.Raise(True, Err.Number, "ImpostaTabella-->" & Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
             End Try

@@ -97,8 +97,8 @@ Friend Class CarContrExEnpals
         Catch ex As Exception
 
             Log(LOG_LEVEL.ERROR, ex)
-            xi.AddMessaggioConTimestamp(GravitaMessaggio.ERROR, False, ex.Message)
-            xi.Ambiente.RitornoProgramma = RitorniProgramma.ERRORE
+            xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, ex.Message)
+            xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             CCErrMsg.Add(DateTime.Now.ToString("yyyyMMdd-HHmmss.fff") & "/" & New StackFrame().GetMethod().Name & " -- Si è verificato un errore durante il tentativo di cancellazione preventiva del file " & serviceResponsePath & " (" & ex.Message & ")")
 
         End Try
@@ -202,8 +202,8 @@ Friend Class CarContrExEnpals
 
                                 Catch ex As Exception
                                     Log(LOG_LEVEL.ERROR, ex)
-                                    xi.AddMessaggioConTimestamp(GravitaMessaggio.ERROR, False, ex.Message)
-                                    xi.Ambiente.RitornoProgramma = RitorniProgramma.ERRORE
+                                    xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, ex.Message)
+                                    xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
 
                                     ' Exceptions on attempts one and two are logged and retried,
                                     ' and the third is rethrown to the outer catch.
@@ -229,8 +229,8 @@ Friend Class CarContrExEnpals
                             ' makes the method throw at the end.
                             If answerDataSet Is Nothing Then
                                 Log(LOG_LEVEL.ERROR, String.Format("WS_CC.CarContrPosSportSpett ha tornato dati nulli dopo {0} tentativi", numTentativo))
-                                xi.AddMessaggioConTimestamp(GravitaMessaggio.ERROR, False, String.Format("WS_CC.CarContrPosSportSpett ha tornato dati nulli dopo {0} tentativi", numTentativo))
-                                xi.Ambiente.RitornoProgramma = RitorniProgramma.ERRORE
+                                xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, String.Format("WS_CC.CarContrPosSportSpett ha tornato dati nulli dopo {0} tentativi", numTentativo))
+                                xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
                                 CCErrMsg.Add(DateTime.Now.ToString("yyyyMMdd-HHmmss.fff") & "/" & New StackFrame().GetMethod().Name & " -- La chiamata al metodo WS_CC.CarContrPosSportSpett ha tornato dati nulli (dopo " & numTentativo.ToString & " tentativi).")
                             End If
 
@@ -265,8 +265,8 @@ Friend Class CarContrExEnpals
         Catch ex As Exception
 
             Log(LOG_LEVEL.ERROR, ex)
-            xi.AddMessaggioConTimestamp(GravitaMessaggio.ERROR, False, ex.Message)
-            xi.Ambiente.RitornoProgramma = RitorniProgramma.ERRORE
+            xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, ex.Message)
+            xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             CCErrMsg.Add(DateTime.Now.ToString("yyyyMMdd-HHmmss.fff") & "/" & New StackFrame().GetMethod().Name & " -- " & ex.Message & " (dopo " & numTentativo.ToString & " tentativi)")
 
         End Try
@@ -278,13 +278,13 @@ Friend Class CarContrExEnpals
 
             Dim sErrMsg = "Si è verificato un problema nel recupero delle Caratteristiche Contributive. L'elaborazione non può continuare. Si prega di ripetere l'operazione."
 
-            xi.AddMessaggioConTimestamp(GravitaMessaggio.ERROR, False, sErrMsg)
+            xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, sErrMsg)
 
             For Each errMsg As String In CCErrMsg
-                xi.AddMessaggioConTimestamp(GravitaMessaggio.ERROR, False, errMsg)
+                xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, errMsg)
             Next
 
-            xi.Ambiente.RitornoProgramma = RitorniProgramma.ERRORE
+            xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             Throw New Exception(sErrMsg)
 
         End If
@@ -466,8 +466,8 @@ Friend Class CarContrExEnpals
         Catch ex As Exception
 
             Log(LOG_LEVEL.ERROR, ex)
-            xi.AddMessaggioConTimestamp(GravitaMessaggio.ERROR, False, ex.Message)
-            xi.Ambiente.RitornoProgramma = RitorniProgramma.ERRORE
+            xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, ex.Message)
+            xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             esito = False
 
             Handler.Raise(True, Err.Number, "InserisciCarContr_Uni-->" & Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
@@ -521,8 +521,8 @@ Friend Class CarContrExEnpals
         Catch ex As Exception
 
             Log(LOG_LEVEL.ERROR, ex)
-            xi.AddMessaggioConTimestamp(GravitaMessaggio.ERROR, False, ex.Message)
-            xi.Ambiente.RitornoProgramma = RitorniProgramma.ERRORE
+            xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, ex.Message)
+            xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             tabella = Nothing
             Handler.Raise(True, Err.Number, "ImpostaTabella-->" & Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
 

@@ -1,0 +1,75 @@
+''' <summary>
+''' Issue 3: the program starts from the command line, shows its help, rejects wrong arguments and
+''' checks the job file against the interface schema and the protocol version before any work.
+''' </summary>
+Public Class AvvioTests
+
+    Private Shared Function Esegui(ByVal argomenti As String, ByRef output As String) As Integer
+        Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "UniEMensIndivAuto.exe")
+        If Not File.Exists(exe) Then exe = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "src", "bin", "Debug", "net48", "UniEMensIndivAuto.exe"))
+        Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & argomenti) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        Using p As Process = Process.Start(psi)
+            output = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return p.ExitCode
+        End Using
+    End Function
+
+    Private Shared Function FileLavoro(ByVal ambiente As String) As String
+        Dim cartella As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+        Directory.CreateDirectory(cartella)
+        Dim percorso As String = Path.Combine(cartella, "elab.xml")
+        File.WriteAllText(percorso, "<?xml version=""1.0"" encoding=""utf-8""?>" & vbLf & "<UniEMensIndivAutoInterface><Ambiente>" & ambiente & "</Ambiente></UniEMensIndivAutoInterface>" & vbLf)
+        Return percorso
+    End Function
+
+    <Fact>
+    Public Sub SenzaArgomentiMostraLHelpConLeVersioni()
+        Dim output As String = Nothing
+        Assert.Equal(0, Esegui("", output))
+        Assert.Contains("Versione protocollo: 1.0" & Environment.NewLine, output)
+        Dim versione As String = output.Split({Environment.NewLine}, StringSplitOptions.None).Single(Function(r) r.StartsWith("Versione software: ")).Substring(19)
+        Assert.NotEqual("", versione)
+        Assert.NotEqual("<non valida>", versione)
+    End Sub
+
+    <Fact>
+    Public Sub ArgomentiErratiOFileAssenteDanno4()
+        Dim output As String = Nothing
+        Assert.Equal(4, Esegui("a.xml b.xml", output))
+        Assert.Contains("il programma accetta un unico parametro", output)
+        Assert.Equal(4, Esegui("""" & Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".xml") & """", output))
+        Assert.Contains("il file specificato non è stato trovato", output)
+    End Sub
+
+    <Fact>
+    Public Sub FileDiLavoroFuoriSchemaDa3ESostituisceIlLog()
+        Dim percorso As String = FileLavoro("<VersioneProtocolloInterfaccia>1.0</VersioneProtocolloInterfaccia><Sconosciuto>x</Sconosciuto>")
+        Dim contenuto As String = File.ReadAllText(percorso)
+        Dim log As String = Path.Combine(Path.GetDirectoryName(percorso), "elab_ErroriValidazioneInterfaccia.log")
+        File.WriteAllText(log, "errori di una esecuzione precedente")
+        Dim output As String = Nothing
+
+        Assert.Equal(3, Esegui("""" & percorso & """", output))
+        Dim errori As String = File.ReadAllText(log)
+        Assert.Contains(" - ERR - ", errori)
+        Assert.Contains("Sconosciuto", errori)
+        Assert.DoesNotContain("precedente", errori)
+        Assert.Equal(contenuto, File.ReadAllText(percorso))
+        Directory.Delete(Path.GetDirectoryName(percorso), True)
+    End Sub
+
+    <Fact>
+    Public Sub VersioneProtocolloDiversaDa3SenzaToccareIlFile()
+        Dim percorso As String = FileLavoro("<VersioneProtocolloInterfaccia>9.9</VersioneProtocolloInterfaccia>")
+        Dim contenuto As String = File.ReadAllText(percorso)
+        Dim output As String = Nothing
+
+        Assert.Equal(3, Esegui("""" & percorso & """", output))
+        Assert.Contains("(9.9) differisce da quella corrente (1.0)", output)
+        Assert.Equal(contenuto, File.ReadAllText(percorso))
+        Directory.Delete(Path.GetDirectoryName(percorso), True)
+    End Sub
+
+End Class
