@@ -178,8 +178,9 @@ Module MainModule
         End If
 
         ' Records whether the temporary path was defaulted, so it can be cleared again before the
-        ' job file is stored.
+        ' job file is stored, and the caller's value, which is stored back instead of the GUID subfolder.
         Dim TempFilePathSETbyMe As Boolean = False
+        Dim TempFilePathDelChiamante As String = IXML.Ambiente.PercorsoFileTemporanei
 
         If IXML.Ambiente.RitornoProgramma <> XmlInterface.RitorniProgramma.Errori Then
             Try
@@ -645,7 +646,7 @@ Module MainModule
         Catch ex As Exception
             ' Manual cleanup is suggested because the temporary folder would otherwise remain.
             IXML.AddMessaggioConTimestamp(3,, String.Format("Non è stato possibile eliminare il percorso temporaneo di lavoro {0}, l'errore riscontrato è ""{1}"": si consiglia la pulizia manuale per evitare l'accumulo di file obsoleti.", IXML.Ambiente.PercorsoFileTemporanei, ex.Message))
-            IXML.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Avvisi
+            If IXML.Ambiente.RitornoProgramma <> XmlInterface.RitorniProgramma.Errori Then IXML.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Avvisi
         End Try
         ' }}}
 
@@ -670,7 +671,7 @@ Module MainModule
         ' Values that were filled in by default are cleared before storing, so the job file keeps
         ' what the caller wrote. The processing folder defaulted earlier is cleared in the same
         ' way on the line above.
-        If TempFilePathSETbyMe Then IXML.Ambiente.PercorsoFileTemporanei = Nothing
+        IXML.Ambiente.PercorsoFileTemporanei = If(TempFilePathSETbyMe, Nothing, TempFilePathDelChiamante)
         ' Writes messages, outcomes and summary back into the same job file.
         XmlInterface.UniEMensIndivAutoInterface.Store(XMLinterfaceFilePath, IXML)
 

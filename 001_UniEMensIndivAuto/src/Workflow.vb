@@ -203,16 +203,16 @@ Public Class Workflow
 
             '*******************************************
             PlainLogger.PlainLogger.Log(LOG_LEVEL.Info, String.Format("IN={0} TRANS={1} OUT={2}",
-                                                          IIf(fileXslt = _xi.Ambiente.File_XSLTLocalRicevutaOKPath, _xi.Ambiente.File_UNIEMENSInputFilePath, NomeFileOutput),
+                                                          IIf(fileXslt = NomefileRicevutaOKLocalStylesheet, _xi.Ambiente.File_UNIEMENSInputFilePath, NomeFileOutput),
                                                           fileXslt,
-                                                          IIf(fileXslt = _xi.Ambiente.File_XSLTLocalRicevutaOKPath, NomeFileOutput, NomeFileOutputOK)
+                                                          IIf(fileXslt = NomefileRicevutaOKLocalStylesheet, NomeFileOutput, NomeFileOutputOK)
                                                           ))
 
             _xi.AddMessaggioConTimestamp(GravitaMessaggio.Info, True,
                                          String.Format("IN={0} TRANS={1} OUT={2}",
-                                                       IIf(fileXslt = _xi.Ambiente.File_XSLTLocalRicevutaOKPath, _xi.Ambiente.File_UNIEMENSInputFilePath, NomeFileOutput),
+                                                       IIf(fileXslt = NomefileRicevutaOKLocalStylesheet, _xi.Ambiente.File_UNIEMENSInputFilePath, NomeFileOutput),
                                                        fileXslt,
-                                                       IIf(fileXslt = _xi.Ambiente.File_XSLTLocalRicevutaOKPath, NomeFileOutput, NomeFileOutputOK)
+                                                       IIf(fileXslt = NomefileRicevutaOKLocalStylesheet, NomeFileOutput, NomeFileOutputOK)
                                                        ))
 
             m_TR = New Validatore.New2005.Transform(fileXslt)

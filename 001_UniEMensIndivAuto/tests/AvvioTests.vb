@@ -4,26 +4,6 @@
 ''' </summary>
 Public Class AvvioTests
 
-    Private Shared Function Esegui(ByVal argomenti As String, ByRef output As String) As Integer
-        Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "UniEMensIndivAuto.exe")
-        If Not File.Exists(exe) Then exe = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "src", "bin", "Debug", "net48", "UniEMensIndivAuto.exe"))
-        Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & argomenti) With {.UseShellExecute = False, .RedirectStandardOutput = True}
-        psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        Using p As Process = Process.Start(psi)
-            output = p.StandardOutput.ReadToEnd()
-            p.WaitForExit()
-            Return p.ExitCode
-        End Using
-    End Function
-
-    Private Shared Function FileLavoro(ByVal ambiente As String) As String
-        Dim cartella As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
-        Directory.CreateDirectory(cartella)
-        Dim percorso As String = Path.Combine(cartella, "elab.xml")
-        File.WriteAllText(percorso, "<?xml version=""1.0"" encoding=""utf-8""?>" & vbLf & "<UniEMensIndivAutoInterface><Ambiente>" & ambiente & "</Ambiente></UniEMensIndivAutoInterface>" & vbLf)
-        Return percorso
-    End Function
-
     <Fact>
     Public Sub SenzaArgomentiMostraLHelpConLeVersioni()
         Dim output As String = Nothing
@@ -45,9 +25,9 @@ Public Class AvvioTests
 
     <Fact>
     Public Sub FileDiLavoroFuoriSchemaDa3ESostituisceIlLog()
-        Dim percorso As String = FileLavoro("<VersioneProtocolloInterfaccia>1.0</VersioneProtocolloInterfaccia><Sconosciuto>x</Sconosciuto>")
+        Dim percorso As String = NuovoLavoro("<VersioneProtocolloInterfaccia>1.0</VersioneProtocolloInterfaccia><Sconosciuto>x</Sconosciuto>", "")
         Dim contenuto As String = File.ReadAllText(percorso)
-        Dim log As String = Path.Combine(Path.GetDirectoryName(percorso), "elab_ErroriValidazioneInterfaccia.log")
+        Dim log As String = Path.Combine(Path.GetDirectoryName(percorso), "job_ErroriValidazioneInterfaccia.log")
         File.WriteAllText(log, "errori di una esecuzione precedente")
         Dim output As String = Nothing
 
@@ -62,7 +42,7 @@ Public Class AvvioTests
 
     <Fact>
     Public Sub VersioneProtocolloDiversaDa3SenzaToccareIlFile()
-        Dim percorso As String = FileLavoro("<VersioneProtocolloInterfaccia>9.9</VersioneProtocolloInterfaccia>")
+        Dim percorso As String = NuovoLavoro("<VersioneProtocolloInterfaccia>9.9</VersioneProtocolloInterfaccia>", "")
         Dim contenuto As String = File.ReadAllText(percorso)
         Dim output As String = Nothing
 

@@ -1,7 +1,9 @@
 ' Stands in for the agency's web service WS_CC.ICaratteristicheContributive. IntegritaControlli
 ' compares the request with the hashes of the collections as published at start (SHA-512 of each
 ' file listed in Index.xml, keyed "xml/name" as the program keys them); GetCaratteristicheContributiveList
-' answers from Dati\CaratteristicheContributive.xml. The other operations refuse.
+' answers from Dati\CaratteristicheContributive.xml; CarContrPosSportSpett from Dati\PosSportSpet.xml,
+' CarContrPosDMAG from Dati\PosAgri.xml, GetCaratteristicheContributivePosPA and
+' VerificaAnagraficaExINPDAP2 from Dati\PosPA.xml. The other operations refuse.
 Public Class ServizioCC
     Implements WS_CC.ICaratteristicheContributive
 
@@ -106,8 +108,50 @@ Public Class ServizioCC
         Return Rifiuto(String.Format("Operazione {0} non disponibile nel servizio sostitutivo", operazione))
     End Function
 
+    Private Shared Function Dati(ByVal nome As String) As List(Of XElement)
+        Return XDocument.Load(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Dati", nome)).Root.Elements().ToList()
+    End Function
+
+    Private Shared Function Tabella(ByVal nome As String, ByVal ParamArray colonne() As String) As Data.DataTable
+        Dim t As New Data.DataTable(nome)
+        For Each c As String In colonne
+            t.Columns.Add(c)
+        Next
+        Return t
+    End Function
+
+    ' The registry row of the position's PRGAZIENDA; motivo tells why the position is refused, and
+    ' stays Nothing when it belongs to CFAzienda and is active in AnnoMese (YYYY-MM).
+    Private Shared Function PosizionePA(ByVal a As WS_CC.Azienda1, ByRef motivo As String) As XElement
+        Dim riga As XElement = Dati("PosPA.xml").FirstOrDefault(Function(r) r.@PRGAZIENDA = a.PRGAZIENDA)
+        If riga Is Nothing Then
+            motivo = "Posizione non censita"
+        ElseIf riga.@CFAzienda <> a.CFAzienda Then
+            motivo = "Posizione di altra azienda"
+        ElseIf String.CompareOrdinal(a.AnnoMese, riga.@Dal) < 0 OrElse (riga.@Al <> "" AndAlso String.CompareOrdinal(a.AnnoMese, riga.@Al) > 0) Then
+            motivo = "Posizione non attiva nel periodo"
+        End If
+        Return riga
+    End Function
+
+    ' All positions known: one PosPA row each with the registry's Denominazione and Comparto.
+    ' Otherwise a BusinessError naming the first refused position.
     Public Function GetCaratteristicheContributivePosPA(ByVal input As WS_CC.CCPubblicoRequest) As WS_CC.CCPubblicoResponse Implements WS_CC.ICaratteristicheContributive.GetCaratteristicheContributivePosPA
-        Throw NonDisponibile("GetCaratteristicheContributivePosPA")
+        Dim risposta As New WS_CC.CCPubblicoResponse()
+        Dim righe As Data.DataTable = Tabella("PosPA", "IdRiga", "CFAzienda", "PRGAZIENDA", "AnnoMese", "Denominazione", "Comparto")
+        For Each a As WS_CC.Azienda1 In If(input.Aziende, New WS_CC.Azienda1() {})
+            Dim motivo As String = Nothing
+            Dim riga As XElement = PosizionePA(a, motivo)
+            If motivo IsNot Nothing Then
+                risposta.ErrorCode = WS_CC.ReturnType.BusinessError
+                risposta.ErrorDescription = String.Format("{0}: PRGAZIENDA {1} dell'azienda {2} nel mese {3}", motivo, a.PRGAZIENDA, a.CFAzienda, a.AnnoMese)
+                Return risposta
+            End If
+            righe.Rows.Add(a.IdRiga, a.CFAzienda, a.PRGAZIENDA, a.AnnoMese, riga.@Denominazione, riga.@Comparto)
+        Next
+        risposta.CarContrPosPA = New Data.DataSet()
+        risposta.CarContrPosPA.Tables.Add(righe)
+        Return risposta
     End Function
 
     Public Function GetCaratteristicheContributiveSingle(ByVal Matricola As String, ByVal AnnoMeseGiorno As Integer, ByVal source As WS_CC.Source) As WS_CC.GetCaratteristicheContributiveResponse Implements WS_CC.ICaratteristicheContributive.GetCaratteristicheContributiveSingle
@@ -118,20 +162,59 @@ Public Class ServizioCC
         Throw NonDisponibile("GetUnitaOperative")
     End Function
 
+    ' Each requested row (CodiceGruppo, NumeroAttivita, Periodo) found in the registry comes back
+    ' with its Denominazione and CodiceFiscale; unknown ones are left out.
     Public Function CarContrPosSportSpett(ByVal ds As Data.DataSet) As Data.DataSet Implements WS_CC.ICaratteristicheContributive.CarContrPosSportSpett
-        Throw NonDisponibile("CarContrPosSportSpett")
+        Dim registro As List(Of XElement) = Dati("PosSportSpet.xml")
+        Dim righe As Data.DataTable = Tabella("PosSportSpet", "CodiceGruppo", "NumeroAttivita", "Periodo", "Denominazione", "CodiceFiscale")
+        For Each r As Data.DataRow In ds.Tables(0).Rows
+            Dim riga As XElement = registro.FirstOrDefault(Function(x) x.@CodiceGruppo = r("CodiceGruppo").ToString() AndAlso x.@NumeroAttivita = r("NumeroAttivita").ToString())
+            If riga IsNot Nothing Then righe.Rows.Add(r("CodiceGruppo"), r("NumeroAttivita"), r("Periodo"), riga.@Denominazione, riga.@CodiceFiscale)
+        Next
+        Dim risposta As New Data.DataSet()
+        risposta.Tables.Add(righe)
+        Return risposta
     End Function
 
     Public Function VerificaAnagraficaExINPDAP(ByVal aziende() As WS_CC.Azienda, ByVal descrizioneErroreValidazione As String) As XmlInterface.VerificaAnagraficaExINPDAPResult Implements WS_CC.ICaratteristicheContributive.VerificaAnagraficaExINPDAP
         Throw NonDisponibile("VerificaAnagraficaExINPDAP")
     End Function
 
+    ' One RigaErrore per refused position (none: all accepted).
     Public Function VerificaAnagraficaExINPDAP2(ByVal ricostruzioneCarriera As String, ByVal aziende() As WS_CC.Azienda1, ByVal descrizioneErroreValidazione As String) As XmlInterface.VerificaAnagraficaExINPDAPResult Implements WS_CC.ICaratteristicheContributive.VerificaAnagraficaExINPDAP2
-        Throw NonDisponibile("VerificaAnagraficaExINPDAP2")
+        Dim risultato As New XmlInterface.VerificaAnagraficaExINPDAPResult()
+        For Each a As WS_CC.Azienda1 In If(aziende, New WS_CC.Azienda1() {})
+            Dim motivo As String = Nothing
+            Dim registrata As XElement = If(PosizionePA(a, motivo), New XElement("PosPA"))
+            If motivo IsNot Nothing Then
+                risultato.Add(New XmlInterface.RigaErrore With {.IdRiga = a.IdRiga, .Anno = Left(a.AnnoMese, 4), .Mese = Mid(a.AnnoMese, 6, 2),
+                    .CFAzienda_DICH = a.CFAzienda, .PRGAZIENDA_DICH = a.PRGAZIENDA, .CFAzienda_APP = registrata.@CFAzienda, .PRGAZIENDA_APP = registrata.@PRGAZIENDA,
+                    .DataInizio = registrata.@Dal, .DataFine = registrata.@Al, .MotivoErrore = motivo})
+            End If
+        Next
+        Return risultato
     End Function
 
+    ' One PosDMAGCC row per requested CIDA: Esito OK with the registry's data when the CIDA belongs
+    ' to the declaring company, else KO with the reason. No DataSet back when a requested CIDA is
+    ' NonDisponibile. TimeStampRichiesta is the time of the answer.
     Public Function CarContrPosDMAG(ByRef TimeStampRichiesta As Date, ByVal ds As Data.DataSet) As Data.DataSet Implements WS_CC.ICaratteristicheContributive.CarContrPosDMAG
-        Throw NonDisponibile("CarContrPosDMAG")
+        TimeStampRichiesta = Date.Now
+        Dim registro As List(Of XElement) = Dati("PosAgri.xml")
+        Dim righe As Data.DataTable = Tabella("PosDMAGCC", "CIDA", "AnnoMeseDenuncia", "CodiceISTATAzienda", "CodiceProgressivoAzienda", "TipoDitta1", "TipoDitta2", "CodiceFiscale", "Esito", "MotivoErrore")
+        For Each r As Data.DataRow In ds.Tables(0).Rows
+            Dim cida As String = r("CIDA").ToString()
+            Dim riga As XElement = registro.FirstOrDefault(Function(x) cida.Length = x.@CIDA.Length AndAlso String.CompareOrdinal(cida, x.@CIDA) >= 0 AndAlso String.CompareOrdinal(cida, If(x.@CIDAFino, x.@CIDA)) <= 0)
+            If riga IsNot Nothing AndAlso riga.@NonDisponibile = "true" Then Return Nothing
+            If riga Is Nothing OrElse riga.@CodiceFiscale <> r("CodiceFiscaleAziendaDich").ToString() Then
+                righe.Rows.Add(cida, r("AnnoMese"), Nothing, Nothing, Nothing, Nothing, Nothing, "KO", If(riga Is Nothing, "CIDA non censito", "CIDA di altra azienda"))
+            Else
+                righe.Rows.Add(cida, r("AnnoMese"), riga.@CodiceISTATAzienda, riga.@CodiceProgressivoAzienda, riga.@TipoDitta1, riga.@TipoDitta2, riga.@CodiceFiscale, "OK", "")
+            End If
+        Next
+        Dim risposta As New Data.DataSet()
+        risposta.Tables.Add(righe)
+        Return risposta
     End Function
 
     Public Function GetCaratteristicheContributive2(ByVal request As WS_CC.GetCaratteristicheContributiveRequest2) As WS_CC.GetCaratteristicheContributiveResponse2 Implements WS_CC.ICaratteristicheContributive.GetCaratteristicheContributive2
