@@ -6,9 +6,9 @@ Public Class EsecuzioneRealeTests
 
     Private Const Ambiente As String = "<VersioneProtocolloInterfaccia>1.0</VersioneProtocolloInterfaccia><SeparaPercorsiOutput>SI</SeparaPercorsiOutput>"
 
-    ''' <summary>Runs EsecuzioneReale.xml in the mode given against the stand-in; returns the job file's path.</summary>
+    ''' <summary>Runs CaratteristicheMancanti.xml in the mode given against the stand-in; returns the job file's path.</summary>
     Private Shared Function Lancia(ByVal modalita As String, Optional ByVal checkpoints As String = Nothing) As String
-        Dim job As String = NuovoLavoro(Ambiente, "<FileDaElaborare Modalita=""" & modalita & """/>", "EsecuzioneReale.xml")
+        Dim job As String = NuovoLavoro(Ambiente, "<FileDaElaborare Modalita=""" & modalita & """/>", "CaratteristicheMancanti.xml")
         Dim output As String = Nothing
         Using New StandIn(, checkpoints)
             Assert.Equal(0, Esegui("""" & job & """", output))
@@ -19,7 +19,7 @@ Public Class EsecuzioneRealeTests
     <Fact>
     Public Sub DichiarazioneCorrettaDaIlFileUniEMCifratoEFirmato()
         Dim job As String = Lancia("Esecuzione")
-        Dim uscita As String = Path.Combine(Path.GetDirectoryName(job), "EsecuzioneReale")
+        Dim uscita As String = Path.Combine(Path.GetDirectoryName(job), "CaratteristicheMancanti")
         Dim xi As UniEMensIndivAutoInterface = Rileggi(job)
         Dim esito As EsitoElaborazione = Assert.Single(xi.EsitiElaborazione)
         Assert.Equal(CodiciRitorno.OK, esito.RC)
@@ -27,7 +27,7 @@ Public Class EsecuzioneRealeTests
         Assert.DoesNotContain(xi.AreaMessaggi, Function(m) m.Testo.Contains("Checkpoint Zippatura"))
 
         ' the receipt copy: its DenunceMensili holds the Base64 of a zip of the output body
-        Dim ricevuta As String = Assert.Single(Directory.GetFiles(uscita, "EsecuzioneReale_RicevutaOK_*.xml.txt"))
+        Dim ricevuta As String = Assert.Single(Directory.GetFiles(uscita, "CaratteristicheMancanti_RicevutaOK_*.xml.txt"))
         Dim corpo As String = Xml.Linq.XDocument.Load(ricevuta).Root.Element("DenunceMensili").Value
         Using zip As New Compression.ZipArchive(New MemoryStream(Convert.FromBase64String(corpo)))
             Dim voce As Compression.ZipArchiveEntry = Assert.Single(zip.Entries)
@@ -55,7 +55,7 @@ Public Class EsecuzioneRealeTests
         Assert.Equal(CodiciRitorno.OK, esito.RC)
         Assert.True(String.IsNullOrEmpty(esito.FileUniEM))
         Assert.Empty(Directory.GetFiles(Path.GetDirectoryName(job), "*.UniEM", SearchOption.AllDirectories))
-        Assert.Contains(xi.AreaMessaggi, Function(m) m.Testo.EndsWith("Il file di output per ""EsecuzioneReale.xml"" non è stato creato perché la modalità di esecuzione richiesta era quella di prova."))
+        Assert.Contains(xi.AreaMessaggi, Function(m) m.Testo.EndsWith("Il file di output per ""CaratteristicheMancanti.xml"" non è stato creato perché la modalità di esecuzione richiesta era quella di prova."))
         Directory.Delete(Path.GetDirectoryName(job), True)
     End Sub
 

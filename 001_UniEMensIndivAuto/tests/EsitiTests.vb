@@ -41,7 +41,7 @@ Public Class EsitiTests
 
     <Fact>
     Public Sub GravitaDeiControlliEstesi()
-        Dim job As String = NuovoLavoro(Ambiente, "<FileDaElaborare Modalita=""Esecuzione""/>", "SoloAvvisi.xml", "ErroreForzabile.xml", "ErroreBloccante.xml")
+        Dim job As String = NuovoLavoro(Ambiente, "<FileDaElaborare Modalita=""Esecuzione""/>", "SoloAvvisi.xml", "Forzatura.xml", "ErroreBloccante.xml")
         Dim cartella As String = Path.GetDirectoryName(job)
         Dim xi As UniEMensIndivAutoInterface = Lancia(job)
 
@@ -55,7 +55,7 @@ Public Class EsitiTests
         Assert.Equal(1, xi.Riepilogo.FlussiElaboratiCorrettamente)
 
         ' Gravita 2: forceable, the error with its keys goes into the job file.
-        Dim forzabile As EsitoElaborazione = xi.EsitiElaborazione.Single(Function(e) e.NomeFile = "ErroreForzabile.xml")
+        Dim forzabile As EsitoElaborazione = xi.EsitiElaborazione.Single(Function(e) e.NomeFile = "Forzatura.xml")
         Assert.Equal(CodiciRitorno.ErroriForzabili, forzabile.RC)
         Dim errore As LogValErrore = Assert.Single(forzabile.EsitoControlliEstesi.Errori)
         Assert.Equal("2", errore.gravita)

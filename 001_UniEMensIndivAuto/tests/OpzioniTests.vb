@@ -4,9 +4,9 @@
 ''' </summary>
 Public Class OpzioniTests
 
-    ''' <summary>Runs a trial job on Dati/Opzioni.xml with the given Ambiente options (and the given exe); returns the exit code.</summary>
+    ''' <summary>Runs a trial job on Dati/CaratteristicheMancanti.xml with the given Ambiente options (and the given exe); returns the exit code.</summary>
     Private Shared Function Lavora(ByVal ambiente As String, ByRef job As String, ByRef output As String, Optional ByVal exe As String = Nothing) As Integer
-        job = NuovoLavoro("<VersioneProtocolloInterfaccia>1.0</VersioneProtocolloInterfaccia>" & ambiente, "<FileDaElaborare Modalita=""Prova""><MascheraFile>*.xml</MascheraFile></FileDaElaborare>", "Opzioni.xml")
+        job = NuovoLavoro("<VersioneProtocolloInterfaccia>1.0</VersioneProtocolloInterfaccia>" & ambiente, "<FileDaElaborare Modalita=""Prova""><MascheraFile>*.xml</MascheraFile></FileDaElaborare>", "CaratteristicheMancanti.xml")
         Return Esegui("""" & job & """", output, exe)
     End Function
 
@@ -23,7 +23,7 @@ Public Class OpzioniTests
             Assert.Equal(0, Lavora("<PercorsoFileTemporanei>" & tmp & "</PercorsoFileTemporanei><MessaggiVerbosi>SI</MessaggiVerbosi>", job, output))
         End Using
         Dim letto As UniEMensIndivAutoInterface = Rileggi(job)
-        Assert.Matches(Text.RegularExpressions.Regex.Escape(tmp) & ".[0-9a-f-]{36}.Opzioni_TCTL\.xml", Messaggi(letto))
+        Assert.Matches(Text.RegularExpressions.Regex.Escape(tmp) & ".[0-9a-f-]{36}.CaratteristicheMancanti_TCTL\.xml", Messaggi(letto))
         Assert.Empty(Directory.GetFileSystemEntries(tmp))
         Assert.Equal(tmp, letto.Ambiente.PercorsoFileTemporanei)
 
@@ -45,11 +45,11 @@ Public Class OpzioniTests
             Lavora("<PercorsoOutput>" & Path.Combine(radice, "NO") & "</PercorsoOutput><SeparaPercorsiOutput>NO</SeparaPercorsiOutput>", job, output)
             Assert.Equal(0, Lavora("<SeparaPercorsiOutput>NO</SeparaPercorsiOutput>", job, output))
         End Using
-        Assert.Equal({Path.Combine(radice, "SI", "Opzioni")}, Directory.GetFileSystemEntries(Path.Combine(radice, "SI")))
-        Assert.True(File.Exists(Path.Combine(radice, "SI", "Opzioni", "Opzioni_CC_Distinta.html")))
-        Assert.True(File.Exists(Path.Combine(radice, "NO", "Opzioni_CC_Distinta.html")))
+        Assert.Equal({Path.Combine(radice, "SI", "CaratteristicheMancanti")}, Directory.GetFileSystemEntries(Path.Combine(radice, "SI")))
+        Assert.True(File.Exists(Path.Combine(radice, "SI", "CaratteristicheMancanti", "CaratteristicheMancanti_CC_Distinta.html")))
+        Assert.True(File.Exists(Path.Combine(radice, "NO", "CaratteristicheMancanti_CC_Distinta.html")))
         Assert.Empty(Directory.GetDirectories(Path.Combine(radice, "NO")))
-        Assert.True(File.Exists(Path.Combine(Path.GetDirectoryName(job), "Opzioni_CC_Distinta.html")))
+        Assert.True(File.Exists(Path.Combine(Path.GetDirectoryName(job), "CaratteristicheMancanti_CC_Distinta.html")))
     End Sub
 
     <Fact>
@@ -83,7 +83,7 @@ Public Class OpzioniTests
         Assert.Contains(String.Format("Il sottosistema di log su file è attivo su ""{0}""", log), Messaggi(Rileggi(job)))
         Dim righe As String = File.ReadAllText(log)
         Assert.Contains("[DEBUG] Inizio esecuzione applicazione versione 1.0.0", righe)
-        Assert.Contains("Opzioni_Log.xml", righe)
+        Assert.Contains("CaratteristicheMancanti_Log.xml", righe)
     End Sub
 
     <Fact>
