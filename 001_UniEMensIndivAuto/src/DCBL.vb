@@ -307,7 +307,7 @@ Public Class DCBL
                                     Catch ex As Exception
 
                                         PlainLogger.PlainLogger.Log(PlainLogger.PlainLogger.LOG_LEVEL.Error, _
-                                             commex)
+                                             ex)
 
                                     Finally
                                         'recupera il proxy di default
@@ -330,6 +330,8 @@ Public Class DCBL
                                 End If
 
                             End While
+                            ' With no answer from any attempt, the communication failure is raised.
+                            If response Is Nothing Then Throw New Exception(DateTime.Now.ToString("yyyyMMdd-HHmmss.fff") & "/" & New StackFrame().GetMethod().Name & " -- " & commex.Message, commex)
                         End If
 
                     Catch ex As Exception

@@ -285,7 +285,14 @@ Module MainModule
             ' A mask whose extension has exactly three letters also returns longer extensions that
             ' start with them (e.g. ".xmlx"), and the mask may be anything. That is why the
             ' extension is checked again inside the loop.
-            FilesDaElaborare = System.IO.Directory.GetFiles(IXML.FileDaElaborare.Percorso, IXML.FileDaElaborare.MascheraFile, IO.SearchOption.TopDirectoryOnly)
+            Try
+                FilesDaElaborare = System.IO.Directory.GetFiles(IXML.FileDaElaborare.Percorso, IXML.FileDaElaborare.MascheraFile, IO.SearchOption.TopDirectoryOnly)
+            Catch ex As Exception
+                ' A folder that cannot be read stops the run; the job file is still written back.
+                IXML.AddMessaggioConTimestamp(3,, String.Format("Il percorso specificato nel nodo <Percorso> ({0}) non è risultato valido, o non è accessibile dal programma. L'errore riscontrato è: {1}", IXML.FileDaElaborare.Percorso, ex.Message))
+                IXML.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errori
+                FilesDaElaborare = New String() {}
+            End Try
             ' When the folder was defaulted, the job file itself sits in it and is skipped further
             ' down, so it is left out of the count. Example: five matching files including the job
             ' file gives FlussiDaElaborare = 4.
@@ -638,7 +645,7 @@ Module MainModule
         ' {{{ Fase 5 - Archiviazione delle cartelle di lavoro
         Try
             ' The pause and DoEvents come before the recursive delete. A failed delete only
-            ' downgrades the status to warnings.
+            ' downgrades the status to warnings, unless it is already errors.
             Threading.Thread.Sleep(1000)
             ' Gives pending work a chance to release file handles before the delete.
             Windows.Forms.Application.DoEvents() ' Flush dei FileHandle

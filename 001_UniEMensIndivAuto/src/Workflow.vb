@@ -60,8 +60,8 @@ Public Class Workflow
     ''' </summary>
     Public Function ImpostaTCTL() As Boolean
         PlainLogger.PlainLogger.Log(LOG_LEVEL.Info, String.Format("Inizio metodo: IN={0} TRANS={1} OUT={2}", _xi.Ambiente.File_UNIEMENSInputFilePath, _xi.Ambiente.File_XSLTTCTLPath, _xi.Ambiente.File_TCTLPath))
+        Dim wr As XmlWriter = Nothing
         Try
-            Dim wr As XmlWriter
             Dim wrs As New XmlWriterSettings
             With wrs
                 .Indent = True
@@ -90,6 +90,7 @@ Public Class Workflow
             Err.Clear()
             ImpostaTCTL = False
         Finally
+            If wr IsNot Nothing Then wr.Close()
             If m_TR IsNot Nothing Then
                 m_TR.Dispose()
             End If
@@ -136,6 +137,7 @@ Public Class Workflow
                 End If
                 xtW = Nothing
             End If
+            If Not xtW Is Nothing Then xtW.Close()
         End Try
         PlainLogger.PlainLogger.Log(LOG_LEVEL.Info, "Fine metodo")
     End Function
@@ -154,7 +156,7 @@ Public Class Workflow
     ''' local stage must run first.
     ''' </summary>
     Public Function RicevutaOK(ByVal fileXslt As String, ByVal daValidare As Boolean) As Boolean
-        Dim wr As XmlWriter
+        Dim wr As XmlWriter = Nothing
 
         PlainLogger.PlainLogger.Log(LOG_LEVEL.Info, String.Format("Inizio metodo (fileXslt={0}, daValidare={1})", fileXslt, daValidare))
         Try
@@ -224,9 +226,9 @@ Public Class Workflow
                 Else
                     RicevutaOK = False
                 End If
-                ' With daValidare, the return value comes from validating NomeFileOutputOK against
-                ' the receipt schema, whichever stage ran.
-                If daValidare Then
+                ' With daValidare, a successful transform is followed by validating NomeFileOutputOK
+                ' against the receipt schema, whichever stage ran.
+                If daValidare AndAlso RicevutaOK Then
                     RicevutaOK = ValidaOK(IIf(_isEMens, _xi.Ambiente.File_XSDLocalRicevutaEMens_Path, _xi.Ambiente.File_XSDLocalRicevuta_Path), NomeFileOutputOK)
                 End If
             End If
@@ -240,6 +242,7 @@ Public Class Workflow
                                        "RicevutaOK-->" & Err.Source,
                                        Err.Description, Err.HelpFile, Err.HelpContext)
         Finally
+            If wr IsNot Nothing Then wr.Close()
             If Not m_TR Is Nothing Then
                 m_TR.Dispose()
             End If
@@ -508,6 +511,7 @@ Public Class Workflow
         Dim TSArrivoInps As DateTime
 
         Dim argListe As XsltArgumentList = New XsltArgumentList()
+        Dim xtW As XmlWriter = Nothing
 
         ' The setting is read with ToString, so the key must exist in the configuration. The same
         ' applies to the read after the transform.
@@ -559,7 +563,6 @@ Public Class Workflow
             arg.Value = IIf(_isEMens, _xi.Ambiente.EMensIndex.Versione.VersCtrl, _xi.Ambiente.UniEmensIndex.Versione.VersCtrl)
             argListe.AddParam(arg.Name, "", arg.Value)
 
-            Dim xtW As XmlWriter
             ' Writes to the same File_LOGPath used by ValidaOK, replacing the validation report.
             xtW = New System.Xml.XmlTextWriter(_xi.Ambiente.File_LOGPath, System.Text.Encoding.UTF8)
 
@@ -585,6 +588,7 @@ Public Class Workflow
             EsitoControlli = 4
             ErrorHandler.Handler.Raise(True, Err.Number, "ControlliOK-->" & Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
         Finally
+            If xtW IsNot Nothing Then xtW.Close()
             If m_TR IsNot Nothing Then
                 m_TR.Dispose()
             End If
@@ -807,6 +811,7 @@ Public Class Workflow
                     ' into it, and ScriviContenutoUniEM later copies it to the output folder.
                     If SecurityOK Then
                         'Salvataggio del file da confermare 
+                        If File.Exists(Path_UT) Then File.Delete(Path_UT)
                         File.Copy(FileRicevutaCompletoDaConfermareOK, Path_UT)
                         SecurityOK = File.Exists(Path_UT)
                     End If
@@ -820,8 +825,10 @@ Public Class Workflow
                                 File.Delete(FileOKFullPath)
 
                                 'Cartella di backup (elaborazione corrente)
+                                If File.Exists(_xi.Ambiente.Folder_BackupPath & "\" & FileUniEmensZIP_NameRicevuta) Then File.Delete(_xi.Ambiente.Folder_BackupPath & "\" & FileUniEmensZIP_NameRicevuta)
                                 File.Copy(Path_RicevutaCompletoDaConfermareOK, _xi.Ambiente.Folder_BackupPath & "\" & FileUniEmensZIP_NameRicevuta)
                                 'Cartella di output
+                                If File.Exists(_xi.Ambiente.Folder_OutputPath & "\" & FileUniEmensZIP_NameRicevuta) Then File.Delete(_xi.Ambiente.Folder_OutputPath & "\" & FileUniEmensZIP_NameRicevuta)
                                 File.Move(Path_RicevutaCompletoDaConfermareOK, _xi.Ambiente.Folder_OutputPath & "\" & FileUniEmensZIP_NameRicevuta)
                                 'Il file nell'input-dir del programma (che sarà spostato in output al termine dell'elaborazione) è lo stesso presente in output-dir
                                 _xi.Ambiente.File_FileToTransmitPath = System.IO.Path.Combine(_xi.Ambiente.Folder_OutputPath, FileUniEmensZIP_NameRicevuta)
@@ -894,6 +901,7 @@ Public Class Workflow
         Dim argArrivoInps As Validatore.XSLTArgument
         Dim TSArrivoInps As DateTime
         Dim FileXSLTLocalPath As String = String.Empty
+        Dim wr As XmlWriter = Nothing
 
         Dim argListe As XsltArgumentList = New XsltArgumentList()
         '*****************
@@ -938,7 +946,7 @@ Public Class Workflow
                 .Encoding = System.Text.Encoding.UTF8
             End With
 
-            Dim wr As XmlWriter = System.Xml.XmlWriter.Create(_xi.Ambiente.File_FileOKPath, wrs)
+            wr = System.Xml.XmlWriter.Create(_xi.Ambiente.File_FileOKPath, wrs)
             m_TR = New Validatore.New2005.Transform(FileXSLTLocalPath)
             If Not IsNothing(m_TR) Then
                 If m_TR.TransformXML(_xi.Ambiente.File_CheckControlliEstesiPath, wr, argListe) Then
@@ -961,6 +969,7 @@ Public Class Workflow
                                        Err.Description, Err.HelpFile, _
                                        Err.HelpContext)
         Finally
+            If Not wr Is Nothing Then wr.Close()
             If Not m_TR Is Nothing Then
                 m_TR.Dispose()
             End If
@@ -973,8 +982,8 @@ Public Class Workflow
     ''' </summary>
     Private Sub SbinatoreOK(ByVal fileXslt As String, ByVal fileXml As String)
         PlainLogger.PlainLogger.Log(LOG_LEVEL.Info, "Inizio metodo")
+        Dim wr As XmlWriter = Nothing
         Try
-            Dim wr As XmlWriter
             Dim wrs As New XmlWriterSettings
             With wrs
                 .Indent = True
@@ -1001,6 +1010,7 @@ Public Class Workflow
                                       Err.Description, Err.HelpFile, _
                                       Err.HelpContext)
         Finally
+            If Not wr Is Nothing Then wr.Close()
             If Not m_TR Is Nothing Then
                 m_TR.Dispose()
             End If
@@ -1128,9 +1138,9 @@ Public Class Workflow
                     ' The signing step receives the encrypted stream, so the .sgn entry goes with
                     ' the .cry entry, not with the plain receipt.
                     Dim cry As System.IO.MemoryStream = cryptohelper.Encrypt(fin1, key)
+                    fin1.Flush()
+                    fin1.Close()
                     If cry IsNot Nothing Then
-                        fin1.Flush()
-                        fin1.Close()
                         cryptohelper = Nothing
                         Dim sgn As System.IO.MemoryStream = Utilities.SignHelper.ExecuteSign(cry)
                         If sgn IsNot Nothing Then
@@ -1152,7 +1162,7 @@ Public Class Workflow
                             files.Add(sgn_file)
                             Dim zipped As MemoryStream = Utilities.ZipHelper.Zip(files)
                             Using sr As New System.IO.StreamReader(zipped)
-                                Dim zip(CInt(zipped.Length)) As Byte
+                                Dim zip(CInt(zipped.Length) - 1) As Byte
                                 zipped.Read(zip, 0, zip.Length)
                                 ' fRicevutaZIP is deleted first because FileMode.OpenOrCreate does
                                 ' not truncate. Writing a shorter zip over an older, longer file
@@ -1166,10 +1176,10 @@ Public Class Workflow
                                     esito = True
                                 End Using
                             End Using
+                            sgn.Close()
                         End If
-                        sgn.Close()
+                        cry.Close()
                     End If
-                    cry.Close()
                 End If
             End If
         Catch ex As System.Exception

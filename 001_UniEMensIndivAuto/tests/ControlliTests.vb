@@ -84,4 +84,23 @@ Public Class ControlliTests
         Directory.Delete(Path.GetDirectoryName(job), True)
     End Sub
 
+    <Fact>
+    Public Sub ServizioDiIntegritaNonRaggiungibileErroreDiConnessione()
+        ' a copy of the program whose integrity service has nobody listening: every call, direct and without proxy, fails
+        Dim exe As String = ProgrammaConImpostazioni("LoggingEnabled", "0")
+        File.WriteAllText(exe & ".config", File.ReadAllText(exe & ".config").Replace("_DC"" address=""http://127.0.0.1:8086/", "_DC"" address=""http://127.0.0.1:8087/"))
+        Dim job As String = NuovoLavoro(Ambiente, Prova, "CaratteristicheMancanti.xml")
+        Dim output As String = Nothing
+
+        Using New StandIn()
+            Assert.Equal(2, Esegui("""" & job & """", output, exe))
+        End Using
+
+        Dim xi As UniEMensIndivAutoInterface = Rileggi(job)
+        Assert.Equal(1, xi.Riepilogo.FlussiConErroriApplicativi)
+        Assert.Contains(xi.AreaMessaggi, Function(m) m.Gravita = GravitaMessaggio.Errore AndAlso m.Testo.Contains("/VerificaIntegritaControlliWCF -- "))
+        Directory.Delete(Path.GetDirectoryName(exe), True)
+        Directory.Delete(Path.GetDirectoryName(job), True)
+    End Sub
+
 End Class

@@ -6,9 +6,10 @@ Public Class EsecuzioneRealeTests
 
     Private Const Ambiente As String = "<VersioneProtocolloInterfaccia>1.0</VersioneProtocolloInterfaccia><SeparaPercorsiOutput>SI</SeparaPercorsiOutput>"
 
-    ''' <summary>Runs CaratteristicheMancanti.xml in the mode given against the stand-in; returns the job file's path.</summary>
-    Private Shared Function Lancia(ByVal modalita As String, Optional ByVal checkpoints As String = Nothing) As String
+    ''' <summary>Runs CaratteristicheMancanti.xml (and a copy of it under the name given) in the mode given against the stand-in; returns the job file's path.</summary>
+    Private Shared Function Lancia(ByVal modalita As String, Optional ByVal checkpoints As String = Nothing, Optional ByVal copia As String = Nothing) As String
         Dim job As String = NuovoLavoro(Ambiente, "<FileDaElaborare Modalita=""" & modalita & """/>", "CaratteristicheMancanti.xml")
+        If copia IsNot Nothing Then File.Copy(Path.Combine(Path.GetDirectoryName(job), "CaratteristicheMancanti.xml"), Path.Combine(Path.GetDirectoryName(job), copia))
         Dim output As String = Nothing
         Using New StandIn(, checkpoints)
             Assert.Equal(0, Esegui("""" & job & """", output))
@@ -44,6 +45,19 @@ Public Class EsecuzioneRealeTests
             Assert.Equal({nome & ".cry", nome & ".sgn"}, zip.Entries.Select(Function(e) e.FullName).OrderBy(Function(n) n))
             Assert.All(zip.Entries, Sub(e) Assert.True(e.Length > 0))
         End Using
+        ' nothing after the zip's end-of-central-directory record
+        Dim uniem As Byte() = File.ReadAllBytes(esito.FileUniEM)
+        Assert.Equal(New Byte() {&H50, &H4B, 5, 6}, uniem.Skip(uniem.Length - 22).Take(4).ToArray())
+        Directory.Delete(Path.GetDirectoryName(job), True)
+    End Sub
+
+    <Fact>
+    Public Sub DichiarazioniConGliStessiNomiDiUscitaNelloStessoMinuto()
+        ' the blank is dropped from the names of the receipt copy, its backup and its output copy
+        Dim job As String = Lancia("Esecuzione", , "Caratteristiche Mancanti.xml")
+        Dim esiti As EsitiElaborazione = Rileggi(job).EsitiElaborazione
+        Assert.Equal(2, esiti.Count)
+        Assert.All(esiti, Sub(e) Assert.True(File.Exists(e.FileUniEM)))
         Directory.Delete(Path.GetDirectoryName(job), True)
     End Sub
 

@@ -97,6 +97,16 @@ Public Class EsitiTests
         Assert.Contains(messaggi, Function(t) t.Contains("Nota.xml.bak, presente nel percorso di elaborazione " & cartella & ", è stato scartato in quanto la sua estensione non è "".xml"""))
         Assert.DoesNotContain(messaggi, Function(t) t.Contains("Altro.txt"))
         Assert.DoesNotContain("<Percorso>", File.ReadAllText(job))
+
+        ' a folder that does not exist: errors, and the outcome is still written back
+        Dim assente As String = Path.Combine(cartella, "assente")
+        job = NuovoLavoro(Ambiente, "<FileDaElaborare Modalita=""Prova""><Percorso>" & assente & "</Percorso></FileDaElaborare>")
+        Dim output As String = Nothing
+        Using New StandIn()
+            Assert.Equal(2, Esegui("""" & job & """", output))
+        End Using
+        Assert.Contains(Rileggi(job).AreaMessaggi, Function(m) m.Gravita = GravitaMessaggio.Errore AndAlso m.Testo.Contains("nodo <Percorso> (" & assente & ")"))
+        Directory.Delete(Path.GetDirectoryName(job), True)
         Directory.Delete(cartella, True)
     End Sub
 

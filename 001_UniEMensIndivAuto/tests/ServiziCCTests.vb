@@ -38,7 +38,7 @@ Public Class ServiziCCTests
         Dim job As String = NuovoLavoro(Ambiente, "<FileDaElaborare Modalita=""Esecuzione""/>", "PosAgri.xml")
         Dim dichiarazione As String = Uscita(job, "PosAgri.xml")
         Dim doc As XDocument = XDocument.Load(dichiarazione)
-        For cida As Integer = 40000002 To 40000105
+        For cida As Integer = 40000002 To 40000305
             doc.Root.Element("Azienda").Add(<PosAgri><CIDA><%= cida %></CIDA></PosAgri>)
         Next
         doc.Save(dichiarazione)
@@ -50,10 +50,10 @@ Public Class ServiziCCTests
         Dim xi As UniEMensIndivAutoInterface = Rileggi(job)
         Assert.Equal(CodiciRitorno.OK, Assert.Single(xi.EsitiElaborazione).RC)
         Assert.Contains(xi.AreaMessaggi, Function(m) m.Testo.EndsWith("Paginazione: gruppo chiamate #1 (100 elementi) a CarContrPosDMAG (WCF)"))
-        Assert.Contains(xi.AreaMessaggi, Function(m) m.Testo.EndsWith("Paginazione: gruppo chiamate #2 (5 elementi) a CarContrPosDMAG (WCF)"))
+        Assert.Contains(xi.AreaMessaggi, Function(m) m.Testo.EndsWith("Paginazione: gruppo chiamate #4 (5 elementi) a CarContrPosDMAG (WCF)"))
         Dim controllato As XDocument = XDocument.Load(Uscita(job, "PosAgri/PosAgri_CCDMAG.xml.txt"))
-        Assert.Equal(105, controllato...<PosAgri>.Count(Function(p) p.<CarContrPosAgri>.<CodiceISTATAzienda>.Value = "058091"))
-        Assert.Equal(106, File.ReadAllLines(Uscita(job, "PosAgri/PosAgri_CCExport_PosDMAG.csv")).Length)
+        Assert.Equal(305, controllato...<PosAgri>.Count(Function(p) p.<CarContrPosAgri>.<CodiceISTATAzienda>.Value = "058091"))
+        Assert.Equal(306, File.ReadAllLines(Uscita(job, "PosAgri/PosAgri_CCExport_PosDMAG.csv")).Length)
         Assert.True(File.Exists(Uscita(job, "PosAgri/PosAgri_CCExport_PosDMAG.html")))
         Dim ricevuta As XElement = XDocument.Load(Assert.Single(Directory.GetFiles(Uscita(job, "PosAgri"), "PosAgri_RicevutaOK_*.xml.txt"))).Root
         Assert.InRange(Date.Parse(ricevuta.@DataPrelievoCarContr), inizio, fine)

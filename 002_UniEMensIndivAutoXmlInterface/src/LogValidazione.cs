@@ -245,7 +245,7 @@ namespace UniEMensIndivAuto.XmlInterface
             bool r = iderr.Equals(anotherObj.iderr, StringComparison.InvariantCultureIgnoreCase)
                      && gravita.Equals(anotherObj.gravita, StringComparison.InvariantCultureIgnoreCase)
                      && contesto.Equals(anotherObj.contesto, StringComparison.InvariantCultureIgnoreCase)
-                     && Msg.Equals(anotherObj.Msg, StringComparison.InvariantCultureIgnoreCase);
+                     && String.Equals(Msg, anotherObj.Msg, StringComparison.InvariantCultureIgnoreCase);
 
             r = r && Chiavi.Count == anotherObj.Chiavi.Count;
             foreach (LogValChiave c in Chiavi)
@@ -303,6 +303,12 @@ namespace UniEMensIndivAuto.XmlInterface
                         xn2 = doc.CreateNode(XmlNodeType.Element, "", "Forzature", "");
                         xn2Appended = true;
                     }
+                    // Text from " (" onward is dropped before looking up and storing. For
+                    // example, "ABC (note)" is stored as "ABC".
+                    if (codiceErroreForzato.Contains(" ("))
+                    {
+                        codiceErroreForzato = codiceErroreForzato.Substring(0, codiceErroreForzato.IndexOf(" ("));
+                    }
                     // Apostrophes are removed so the code can sit inside the single-quoted XPath
                     // literal.
                     XmlNode xn3 = xn2.SelectSingleNode(String.Format("Forzatura[.='{0}']", codiceErroreForzato.Replace("'","")));
@@ -310,12 +316,6 @@ namespace UniEMensIndivAuto.XmlInterface
                     if (xn3 == null)
                     {
                         xn3 = doc.CreateNode(XmlNodeType.Element, "", "Forzatura", "");
-                        // Text from " (" onward is dropped before storing. For example, "ABC
-                        // (note)" is stored as "ABC".
-                        if (codiceErroreForzato.Contains(" ("))
-                        {
-                            codiceErroreForzato = codiceErroreForzato.Substring(0, codiceErroreForzato.IndexOf(" ("));
-                        }
                         xn3.InnerText = codiceErroreForzato;
                         xn2.AppendChild(xn3);
                     }

@@ -300,26 +300,25 @@ namespace UniEMensIndivAuto.XmlInterface
                             else
                             {
                                 Interface.AddMessaggioConTimestamp(GravitaMessaggio.Attenzione, false, string.Format("La richiesta di forzatura errori per il file \"{0}\" non contiene le informazioni esatte relative ad uno degli errori di tipologia {1} riscontrati durante l'elaborazione corrente (chiave errore: {2}): ripetere l'elaborazione di questo file riportando gli errori da forzare nella sezione <ForzaturaElaborazioni>.", ee.NomeFile, erroreAttuale.TipoDenuncia, erroreAttuale.ChiaveDenuncia));
-                                Interface.Ambiente.RitornoProgramma = RitorniProgramma.Avvisi;
+                                if (Interface.Ambiente.RitornoProgramma != RitorniProgramma.Errori) Interface.Ambiente.RitornoProgramma = RitorniProgramma.Avvisi;
                             }
                         }
                         else
                         {
                             Interface.AddMessaggioConTimestamp(GravitaMessaggio.Attenzione, false, string.Format("La richiesta di forzatura errori per il file \"{0}\" non può essere soddisfatta a causa della mancanza dell'informazione sul Codice Errore da parte della precedente esecuzione dei Controlli pubblicati da INPS (versione: {1}). Ripetere l'elaborazione di questo file riportando l'esito dell'elaborazione nella sezione <ForzaturaElaborazioni>.", ee.NomeFile, ee.VersCtrl));
-                            Interface.Ambiente.RitornoProgramma = RitorniProgramma.Avvisi;
+                            if (Interface.Ambiente.RitornoProgramma != RitorniProgramma.Errori) Interface.Ambiente.RitornoProgramma = RitorniProgramma.Avvisi;
                         }
                     }
 
-                    // Success also requires the number of forced errors to equal the count of all
-                    // errors, non-blocking ones included. With 3 blocking errors forced out of 4
-                    // total errors, the result is false. RitornoProgramma is the shared run state,
-                    // so an errors value set earlier also makes the result false.
-                    esitoOk = Interface.Ambiente.RitornoProgramma != RitorniProgramma.Errori && errFor == ee.EsitoControlliEstesi.Errori.Count;
+                    // Success also requires the number of forced errors to equal the count of the
+                    // blocking errors; warnings need no forcing. RitornoProgramma is the shared run
+                    // state, so an errors value set earlier also makes the result false.
+                    esitoOk = Interface.Ambiente.RitornoProgramma != RitorniProgramma.Errori && errFor == ee.EsitoControlliEstesi.Errori.FindAll(er => er.gravita == "2").Count;
                 }
                 else
                 {
                     Interface.AddMessaggioConTimestamp(GravitaMessaggio.Attenzione, false, string.Format("La richiesta di forzatura errori per il file \"{0}\" non può essere soddisfatta a causa della variazione della versione dei Controlli pubblicati da INPS (versione precedente: {1}, versione attuale: {2}). Ripetere l'elaborazione di questo file riportando l'esito dell'elaborazione nella sezione <ForzaturaElaborazioni>.", ee.NomeFile, richFor.VersCtrlPrimaEsecuzione, ee.VersCtrl));
-                    Interface.Ambiente.RitornoProgramma = RitorniProgramma.Avvisi;
+                    if (Interface.Ambiente.RitornoProgramma != RitorniProgramma.Errori) Interface.Ambiente.RitornoProgramma = RitorniProgramma.Avvisi;
                 }
             }
             else

@@ -79,6 +79,27 @@ namespace UniEMensIndivAuto.XmlInterface.Tests
         }
 
         [Fact]
+        public void ErroreSenzaMsgForzatoAccantoAdUnAvviso()
+        {
+            string dir = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString());
+            Directory.CreateDirectory(dir);
+            try
+            {
+                EsitoElaborazione ee;
+                string avviso = Errore("AAA", "1,F,D", true).Replace("gravita=\"2\"", "gravita=\"1\"");
+                var xi = Esecuzione(dir, Log(Errore("BBB", "2,P,D", true).Replace("<Msg>m BBB</Msg>", ""), avviso), out ee);
+                xi.ForzaturaElaborazioni.Add(new Forzatura { NomeFile = "ditta.xml", VersCtrlPrimaEsecuzione = "UE2024.01", EsitoControlliEstesi = ee.EsitoControlliEstesi });
+
+                Assert.True(xi.ForzaturaElaborazioni.GestisciForzatura(ee), Testi(xi));
+                Assert.Equal(new[] { "E002" }, ee.EsitoControlliEstesi.CodiciErroriForzati);
+            }
+            finally
+            {
+                Directory.Delete(dir, true);
+            }
+        }
+
+        [Fact]
         public void ErroreSenzaCodiceODenunciaAssente_NonForzato()
         {
             string dir = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString());
@@ -94,9 +115,11 @@ namespace UniEMensIndivAuto.XmlInterface.Tests
                 Assert.Contains("mancanza dell'informazione sul Codice Errore", Testi(xi));
                 Assert.Empty(Directory.GetFiles(dir, "*Forz*", SearchOption.AllDirectories));
 
-                // the request matches but the checked file holds no such declaration: Errori
-                xi = Esecuzione(dir, Log(Errore("CCC", "1,F,D", true)), out ee);
-                xi.ForzaturaElaborazioni.Add(new Forzatura { NomeFile = "ditta.xml", VersCtrlPrimaEsecuzione = "UE2024.01", EsitoControlliEstesi = ee.EsitoControlliEstesi });
+                // the request matches but the checked file holds no such declaration: Errori, kept when a later error is not in the request
+                EsitoElaborazione richiesta;
+                Esecuzione(dir, Log(Errore("CCC", "1,F,D", true)), out richiesta);
+                xi = Esecuzione(dir, Log(Errore("CCC", "1,F,D", true), Errore("BBB", "2,P,D", true)), out ee);
+                xi.ForzaturaElaborazioni.Add(new Forzatura { NomeFile = "ditta.xml", VersCtrlPrimaEsecuzione = "UE2024.01", EsitoControlliEstesi = richiesta.EsitoControlliEstesi });
                 Assert.False(xi.ForzaturaElaborazioni.GestisciForzatura(ee));
                 Assert.Equal(RitorniProgramma.Errori, xi.Ambiente.RitornoProgramma);
                 Assert.Equal(EsitiForzatura.NonEseguita, xi.ForzaturaElaborazioni[0].Esito);

@@ -100,6 +100,7 @@ Namespace ExtServices.CarContr
                 ' come from it.
                 Handler.Raise(True, Err.Number, METHOD_NAME & "-->" & Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
             Finally
+                If Not myXMLwriter Is Nothing Then myXMLwriter.Close()
                 If Not trasfXML Is Nothing Then
                     trasfXML.Dispose()
                 End If
@@ -980,15 +981,11 @@ Namespace ExtServices.CarContr
                                         continueAlternative = False
                                     End If
                                 Finally
-                                    ' The previous proxy is put back only when the third
-                                    ' alternative attempt ends. A success on the first or second
-                                    ' alternative attempt leaves the empty WebProxy as the
-                                    ' process-wide default.
-                                    If retryFromAlternative = maxRetries Then
-                                        ' Ripristina il proxy predefinito
-                                        Log(LOG_LEVEL.INFO, String.Format("Ripristino proxy precedente"))
-                                        System.Net.WebRequest.DefaultWebProxy = defaultProxy
-                                    End If
+                                    ' The previous proxy is put back after every alternative
+                                    ' attempt, whether it succeeds or throws.
+                                    ' Ripristina il proxy predefinito
+                                    Log(LOG_LEVEL.INFO, String.Format("Ripristino proxy precedente"))
+                                    System.Net.WebRequest.DefaultWebProxy = defaultProxy
                                 End Try
                             End Using
                             If (continueAlternative) And (retryFromAlternative < maxRetries) Then

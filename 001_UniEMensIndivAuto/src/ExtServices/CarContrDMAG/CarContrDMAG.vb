@@ -104,8 +104,8 @@ Namespace ExtServices.CarContrDMAG
             ' Drops messages left from earlier calls, so the final check sees only this run's
             ' errors.
             _ccErrMsg.Clear()
-            ' cRetry goes by reference to every page call and is not reset between pages, so the
-            ' attempt limit there and the count in the error message cover the whole run.
+            ' cRetry goes by reference to every page call, which resets it, so the attempt limit
+            ' and the count in the error message cover the current page.
             cRetry = 0
             Dim nPagGroup, nPagItem As Integer
 
@@ -249,11 +249,11 @@ Namespace ExtServices.CarContrDMAG
                                              ByRef TimeStampRichiesta As DateTime, _
                                              ByVal datasetWS As DataSet)
 
-            ' The limit is compared against the caller's cRetry, not against a count kept per
-            ' call.
+            ' The caller's cRetry is reset here, so each page gets its own attempts.
             Dim n As Integer = 3    'numero di tentativi da effettuare
             Dim riprova As Boolean = True   'variabile locale di controllo
             Dim regCert As New ResponseCert
+            cRetry = 0
 
             While riprova And cRetry < n
                 Try
@@ -499,6 +499,7 @@ Namespace ExtServices.CarContrDMAG
                 bRet = False
                 ErrorHandler.Handler.Raise(True, Err.Number, "InserisciDMAG_Uni-->" & Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
             Finally
+                If Not oWrite Is Nothing Then oWrite.Close()
                 If Not xtrCC Is Nothing Then
                     xtrCC.Dispose()
                 End If
@@ -561,10 +562,10 @@ Namespace ExtServices.CarContrDMAG
                 bEsito = False
                 ErrorHandler.Handler.Raise(True, Err.Number, "GetDataSetCC-->" & Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
             Finally
+                If Not oWrite Is Nothing Then oWrite.Close()
                 If Not xtrCC Is Nothing Then
-                    ' Runs whenever the stylesheet object was built, even if the transform
-                    ' returned False; the DataSet then holds whatever the file contains.
-                    ds.ReadXml(fileXMLCCDS)
+                    ' Read only after a successful transform; otherwise the DataSet stays empty.
+                    If bEsito Then ds.ReadXml(fileXMLCCDS)
                     xtrCC.Dispose()
                 End If
             End Try

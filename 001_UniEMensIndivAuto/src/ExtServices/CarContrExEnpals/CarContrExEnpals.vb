@@ -437,6 +437,7 @@ Friend Class CarContrExEnpals
         Dim bOK As Boolean
         Dim esito As Boolean
         Dim t As Transform = Nothing
+        Dim xw As XmlWriter = Nothing
 
         Try
 
@@ -446,7 +447,7 @@ Friend Class CarContrExEnpals
             xwSettings.OmitXmlDeclaration = False
             xwSettings.Encoding = System.Text.Encoding.UTF8
             ' XmlWriter.Create creates or overwrites nomefileCC before the transform runs.
-            Dim xw As XmlWriter = XmlWriter.Create(nomefileCC, xwSettings)
+            xw = XmlWriter.Create(nomefileCC, xwSettings)
             t = New Transform(nomefileXSLTCC)
 
             If Not IsNothing(t) Then
@@ -475,6 +476,7 @@ Friend Class CarContrExEnpals
         Finally
 
 
+            If Not xw Is Nothing Then xw.Close()
             If Not t Is Nothing Then t.Dispose()
 
         End Try
