@@ -132,12 +132,11 @@ Public Class Workflow
         Finally
             If Not m_VV Is Nothing Then
                 m_VV.Dispose()
-                If Not xtW Is Nothing Then
-                    xtW.Close()
-                End If
-                xtW = Nothing
             End If
-            If Not xtW Is Nothing Then xtW.Close()
+            If Not xtW Is Nothing Then
+                xtW.Close()
+            End If
+            xtW = Nothing
         End Try
         PlainLogger.PlainLogger.Log(LOG_LEVEL.Info, "Fine metodo")
     End Function

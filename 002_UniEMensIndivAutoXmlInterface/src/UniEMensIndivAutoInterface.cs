@@ -252,7 +252,8 @@ namespace UniEMensIndivAuto.XmlInterface
                     ee.EsitoControlliEstesi.CodiciErroriForzati.Clear();
 
                     // per tutti gli errori di tipo bloccante (gravita=2) riscontrati a fronte dell'elaborazione attuale
-                    foreach (var erroreAttuale in ee.EsitoControlliEstesi.Errori.FindAll(er => er.gravita == "2"))
+                    var erroriBloccanti = ee.EsitoControlliEstesi.Errori.FindAll(er => er.gravita == "2");
+                    foreach (var erroreAttuale in erroriBloccanti)
                     {
                         // individuo il codice errore e controllo se l'errore è presente tra le informazioni relative
                         // ai precedenti errori richiesti per forzatura (nel caso in cui infatti non fosse presente, sarebbe il segnale
@@ -313,7 +314,7 @@ namespace UniEMensIndivAuto.XmlInterface
                     // Success also requires the number of forced errors to equal the count of the
                     // blocking errors; warnings need no forcing. RitornoProgramma is the shared run
                     // state, so an errors value set earlier also makes the result false.
-                    esitoOk = Interface.Ambiente.RitornoProgramma != RitorniProgramma.Errori && errFor == ee.EsitoControlliEstesi.Errori.FindAll(er => er.gravita == "2").Count;
+                    esitoOk = Interface.Ambiente.RitornoProgramma != RitorniProgramma.Errori && errFor == erroriBloccanti.Count;
                 }
                 else
                 {
