@@ -215,7 +215,7 @@ Public Class DCBL
                 Dim totcRetry As Integer = 3
                 Dim totcRetryLegacyProxy As Integer = 0
                 Dim icalldc As Integer = 0
-                Dim icallldcLegacy As Integer = 0
+                Dim icalldcLegacy As Integer = 0
 
                 Dim retryDC As Boolean = True
 
@@ -262,12 +262,12 @@ Public Class DCBL
                         If (icalldc = totcRetry) Then
 
                             'provo senza proxy
-                            icallldcLegacy = 0
+                            icalldcLegacy = 0
                             Dim retrylegacy As Boolean = True
 
-                            While ((retrylegacy) And (icallldcLegacy < totcRetry))
+                            While ((retrylegacy) And (icalldcLegacy < totcRetry))
 
-                                icallldcLegacy += 1
+                                icalldcLegacy += 1
 
                                 Using client As New WS_CC.CaratteristicheContributiveClient(ConfigurationManager.AppSettings.Get("BindingWCFDC"))
 
@@ -289,10 +289,10 @@ Public Class DCBL
 
                                         PlainLogger.PlainLogger.Log(PlainLogger.PlainLogger.LOG_LEVEL.Info,
                                                                     String.Format("Chiamata #{0} a IntegritaControlli per Collezione ""{1}"", Versione ""{2}""",
-                                                                    icallldcLegacy,
+                                                                    icalldcLegacy,
                                                                     Collezione, _
                                                                     Versione))
-                                        xi.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Info, True, String.Format("Chiamata #{0} a IntegritaControlli per Collezione ""{1}"", Versione ""{2}""", icallldcLegacy, Collezione, Versione))
+                                        xi.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Info, True, String.Format("Chiamata #{0} a IntegritaControlli per Collezione ""{1}"", Versione ""{2}""", icalldcLegacy, Collezione, Versione))
 
                                         response = client.IntegritaControlli(req)
 
@@ -300,7 +300,7 @@ Public Class DCBL
                                                                     "Chiamata a IntegritaControlli effettuata")
                                         xi.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Info, True, "Chiamata a IntegritaControlli effettuata")
 
-                                        If (response IsNot Nothing) Or (response Is Nothing And (icallldcLegacy = totcRetry)) Then
+                                        If (response IsNot Nothing) Or (response Is Nothing And (icalldcLegacy = totcRetry)) Then
                                             retrylegacy = False
                                         End If
 
@@ -325,7 +325,7 @@ Public Class DCBL
                                 End Using
 
                                 ' No wait follows a response or the last no-proxy attempt.
-                                If ((retrylegacy) And (icallldcLegacy < totcRetry)) Then
+                                If ((retrylegacy) And (icalldcLegacy < totcRetry)) Then
                                     System.Threading.Thread.Sleep(3000)
                                 End If
 
@@ -362,7 +362,7 @@ Public Class DCBL
                 ' Counts the calls made in the last phase used. Three failed direct calls followed
                 ' by success on the second no-proxy call give 2; with no fallback it is the direct
                 ' count.
-                totcRetryLegacyProxy = IIf(icallldcLegacy > 0, icallldcLegacy, icalldc)
+                totcRetryLegacyProxy = IIf(icalldcLegacy > 0, icalldcLegacy, icalldc)
 
                 PlainLogger.PlainLogger.Log(PlainLogger.PlainLogger.LOG_LEVEL.Info, String.Format("Fine metodo (totcRetry={0})", totcRetryLegacyProxy))
                 xi.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Info, True, String.Format("Fine metodo VerificaIntegritaControlliWCF (totcRetry={0})", totcRetryLegacyProxy))

@@ -16,7 +16,7 @@ Module MainModule
         ''' back, so the caller finds no summary in it.
         ''' </summary>
         XMLInterfaceNotValid = 3
-        XMLParamtersNotValid = 4
+        XMLParametersNotValid = 4
     End Enum
 
     <STAThread>
@@ -31,13 +31,13 @@ Module MainModule
         If args.Length = 0 Then NoArgs = True
         If Not NoArgs And args.Count <> 1 Then
             Console.WriteLine("Errati parametri su riga di comando: il programma accetta un unico parametro indicante percorso completo del file XML di interfaccia")
-            Return ProgramExitCodes.XMLParamtersNotValid
+            Return ProgramExitCodes.XMLParametersNotValid
         End If
 
         ' Also rejects a path that exists but is not readable as a file.
         If Not NoArgs AndAlso Not System.IO.File.Exists(args(0)) Then
             Console.WriteLine("Errati parametri su riga di comando: il file specificato non è stato trovato o non è accessibile")
-            Return ProgramExitCodes.XMLParamtersNotValid
+            Return ProgramExitCodes.XMLParametersNotValid
         End If
 
         If Not NoArgs Then
@@ -53,7 +53,7 @@ Module MainModule
                 ' Invalid path characters make Path methods throw; this is treated as a bad
                 ' argument.
                 Console.WriteLine("Errati parametri su riga di comando: il programma accetta un unico parametro indicante percorso completo del file XML di interfaccia")
-                Return ProgramExitCodes.XMLParamtersNotValid
+                Return ProgramExitCodes.XMLParametersNotValid
             End Try
         End If
         ' }}}
@@ -336,7 +336,7 @@ Module MainModule
                                 ' from the previous file cannot be picked up.
                                 IXML.Ambiente.PulisciCartelleCC()
                             Catch ex As Exception
-                                IXML.AddMessaggioConTimestamp(3,, DumpExcption(ex))
+                                IXML.AddMessaggioConTimestamp(3,, DumpException(ex))
                                 ' A cleanup failure stops this file only.
                                 ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                             End Try
@@ -350,7 +350,7 @@ Module MainModule
                             ' {{{ Macro Fase -1 - Verifica Integrità dei Controlli con LANDERIO
                             If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' Every phase below runs only while RC is OK or
-                                ' ControlliEstesiConAvvisi. The first failure fixes RC and the
+                                ' Avvisi. The first failure fixes RC and the
                                 ' remaining phases are skipped, but the file still gets an outcome
                                 ' record and is counted.
                                 Dim inputXDoc As System.Xml.Linq.XDocument = Nothing
@@ -428,7 +428,7 @@ Module MainModule
                                         ThisFile.RC = XmlInterface.CodiciRitorno.ErroriBloccanti
                                     End If
                                 Catch ex As Exception
-                                    IXML.AddMessaggioConTimestamp(3,, DumpExcption(ex))
+                                    IXML.AddMessaggioConTimestamp(3,, DumpException(ex))
                                     ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End Try
                             End If
@@ -604,7 +604,7 @@ Module MainModule
                             IXML.EsitiElaborazione.Add(ThisFile)
 
                             ' Every RC value set above falls in exactly one of the counters below,
-                            ' so their sum equals FlussiElaborati. OK and ControlliEstesiConAvvisi
+                            ' so their sum equals FlussiElaborati. OK and Avvisi
                             ' both count as correctly processed.
                             IXML.Riepilogo.FlussiElaborati += 1
                             IXML.Riepilogo.FlussiElaboratiCorrettamente += IIf(ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi, 1, 0)
@@ -632,7 +632,7 @@ Module MainModule
                     IXML.Riepilogo.FlussiConErroriBloccanti += 1
                 Catch ex As Exception
                     ' The full exception chain is logged for unexpected errors.
-                    IXML.AddMessaggioConTimestamp(3,, String.Format("Si è verificato un errore non previsto durante l'elaborazione del file ""{0}"": {1}", Singolo, DumpExcption(ex)))
+                    IXML.AddMessaggioConTimestamp(3,, String.Format("Si è verificato un errore non previsto durante l'elaborazione del file ""{0}"": {1}", Singolo, DumpException(ex)))
                     IXML.Riepilogo.FlussiConErroriApplicativi += 1
                 End Try
             Next
@@ -690,12 +690,12 @@ Module MainModule
     ''' Joins the exception text with the text of each inner exception, separated by a dashed line.
     ''' Example: one inner exception gives outer text, separator, inner text.
     ''' </summary>
-    Private Function DumpExcption(ex As Exception) As String
+    Private Function DumpException(ex As Exception) As String
         Dim cursor As Exception
-        DumpExcption = ex.ToString
+        DumpException = ex.ToString
         cursor = ex.InnerException
         While Not cursor Is Nothing
-            DumpExcption &= vbNewLine & ("-----------------------------------") & vbNewLine & cursor.ToString
+            DumpException &= vbNewLine & ("-----------------------------------") & vbNewLine & cursor.ToString
             cursor = cursor.InnerException
         End While
 

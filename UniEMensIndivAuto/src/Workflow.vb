@@ -126,7 +126,7 @@ Public Class Workflow
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
             ValidaOK = False
-            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
+            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpException(ex))
             _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             Throw New System.Xml.XmlException(String.Format("Si è verificato un errore durante la validazione dello Schema di IN: {0}", ex.Message), ex)
         Finally
@@ -234,7 +234,7 @@ Public Class Workflow
             '********************************************
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
-            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
+            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpException(ex))
             _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             RicevutaOK = False
             ErrorHandler.Handler.Raise(True, Err.Number,
@@ -281,7 +281,7 @@ Public Class Workflow
 
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
-            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
+            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpException(ex))
             _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             CarContrOK = False
             ErrorHandler.Handler.Raise(True, Err.Number, "CarContrOK-->" & Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
@@ -318,7 +318,7 @@ Public Class Workflow
             End If
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
-            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
+            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpException(ex))
             _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             CarContrEMensOK = False
 
@@ -365,7 +365,7 @@ Public Class Workflow
             End If
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
-            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
+            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpException(ex))
             _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             ListaPosPAOK = False
             ErrorHandler.Handler.Raise(True, Err.Number, "ListaPosPAOK-->" & Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
@@ -406,7 +406,7 @@ Public Class Workflow
             End If
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
-            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
+            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpException(ex))
             _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             PosizioniSportSpetOK = False
             ErrorHandler.Handler.Raise(True, Err.Number, "PosizioniSportSpetOK-->" & Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
@@ -441,7 +441,7 @@ Public Class Workflow
             End If
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
-            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
+            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpException(ex))
             _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             PosizioniDMAGOK = False
             ErrorHandler.Handler.Raise(True, Err.Number, "CarContrDMAGOK-->" & Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
@@ -578,7 +578,7 @@ Public Class Workflow
             End If
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
-            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
+            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpException(ex))
             _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             If (ex.InnerException IsNot Nothing) Then
                 PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex.InnerException)
@@ -684,7 +684,7 @@ Public Class Workflow
 
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
-            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
+            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpException(ex))
             _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             IncorporaErroriSchemaOUT = False
         End Try
@@ -726,7 +726,7 @@ Public Class Workflow
             End Using
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
-            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
+            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpException(ex))
             _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             InserisciNamespaceVersProt = False
         End Try
@@ -870,7 +870,7 @@ Public Class Workflow
             End If
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
-            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
+            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpException(ex))
             _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             ee.RC = CodiciRitorno.ErroriApplicativi
             SecurityOK = False
@@ -1183,7 +1183,7 @@ Public Class Workflow
             End If
         Catch ex As System.Exception
             PlainLogger.PlainLogger.Log(LOG_LEVEL.ln_Error, ex)
-            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
+            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpException(ex))
             _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             esito = False
             ' Err.Raise throws, so after logging the error reaches SecurityOK's handler. The
@@ -1226,7 +1226,7 @@ Public Class Workflow
 
             ImpostaPercorsoOutput = Directory.Exists(percorsoOutput)
         Catch ex As System.Exception
-            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
+            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpException(ex))
             _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             ee.RC = CodiciRitorno.ErroriApplicativi
             ImpostaPercorsoOutput = False
@@ -1330,7 +1330,7 @@ Public Class Workflow
             End If
 
         Catch ex As System.Exception
-            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpExcption(ex))
+            _xi.AddMessaggioConTimestamp(GravitaMessaggio.Errore, False, DumpException(ex))
             _xi.Ambiente.RitornoProgramma = RitorniProgramma.Errori
             ee.RC = CodiciRitorno.ErroriApplicativi
             ScriviContenutoUniEM = False
@@ -1539,7 +1539,7 @@ Public Class Workflow
     ''' Appends each nested inner exception after a dashed separator line, so the whole chain ends
     ''' up in one message.
     ''' </summary>
-    Private Function DumpExcption(ByVal ex As Exception) As String
+    Private Function DumpException(ByVal ex As Exception) As String
         'CARCO-109
         Dim exemessage As String = ex.ToString()
         Dim inn As Exception = ex.InnerException
