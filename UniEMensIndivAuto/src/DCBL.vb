@@ -369,7 +369,7 @@ Public Class DCBL
 
                 ' ErrorCode 0 is the service's confirmation that the hashes match the declared
                 ' version.
-                If (response.ErrorCode = 0) Then
+                If (response.ErrorCode = WS_CC.ReturnType.OK) Then
                     'conferma da KO del WCF di INPS
                     PlainLogger.PlainLogger.Log(PlainLogger.PlainLogger.LOG_LEVEL.Info,
                                                 String.Format("Integrità Controlli ({0} versione {1}) verificata",

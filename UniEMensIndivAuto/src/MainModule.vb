@@ -171,7 +171,7 @@ Module MainModule
                 End If
                 Log(LOG_LEVEL.DEBUG, "Inizio esecuzione applicazione versione " & ControlVersion)
             Catch ex As Exception
-                IXML.AddMessaggioConTimestamp(2,, "Non è stato possibile avviare correttamente il sottosistema di log." & vbNewLine & "L'applicazione funzionerà correttamente, ma non saranno registrate informazioni relative ad evenuali errori durante l'esecuzione." & vbNewLine & "Si consiglia di contattare il supporto informatico riportando le seguenti informazioni:" & vbNewLine & ex.Message)
+                IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Attenzione,, "Non è stato possibile avviare correttamente il sottosistema di log." & vbNewLine & "L'applicazione funzionerà correttamente, ma non saranno registrate informazioni relative ad evenuali errori durante l'esecuzione." & vbNewLine & "Si consiglia di contattare il supporto informatico riportando le seguenti informazioni:" & vbNewLine & ex.Message)
                 ' Logging problems only downgrade the run to warnings.
                 IXML.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Avvisi
             End Try
@@ -198,19 +198,19 @@ Module MainModule
                 IO.Directory.CreateDirectory(IXML.Ambiente.PercorsoFileTemporanei)
                 ' Extra check after CreateDirectory; a missing folder stops the run.
                 If Not IO.Directory.Exists(IXML.Ambiente.PercorsoFileTemporanei) Then
-                    IXML.AddMessaggioConTimestamp(3,, String.Format("Il percorso specificato nel nodo <PercorsoFileTemporanei> ({0}) non è risultato valido, o non è accessibile dal programma.", IXML.Ambiente.PercorsoFileTemporanei))
+                    IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, String.Format("Il percorso specificato nel nodo <PercorsoFileTemporanei> ({0}) non è risultato valido, o non è accessibile dal programma.", IXML.Ambiente.PercorsoFileTemporanei))
                     IXML.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errori
                 End If
             Catch ex As Exception
                 ' Failing to create the working folder stops all processing.
-                IXML.AddMessaggioConTimestamp(3,, "Non è stato possibile creare la cartella per il percorso di lavoro. Verificare quanto eventualmente specificato nel nodo <PercorsoFileTemporanei>.")
+                IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, "Non è stato possibile creare la cartella per il percorso di lavoro. Verificare quanto eventualmente specificato nel nodo <PercorsoFileTemporanei>.")
                 IXML.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errori
             End Try
         End If
 
         ' Existence does not imply write permission, so writability is checked separately.
         If IXML.Ambiente.RitornoProgramma <> XmlInterface.RitorniProgramma.Errori AndAlso Not XmlInterface.Ambiente.IsDirectoryWritable(IXML.Ambiente.PercorsoFileTemporanei) Then
-            IXML.AddMessaggioConTimestamp(3,, String.Format("Il percorso specificato nel nodo <PercorsoFileTemporanei> ({0}) non è sufficientemente accessibile dal programma (impossibile ottenere i permessi di scrittura).", IXML.Ambiente.PercorsoFileTemporanei))
+            IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, String.Format("Il percorso specificato nel nodo <PercorsoFileTemporanei> ({0}) non è sufficientemente accessibile dal programma (impossibile ottenere i permessi di scrittura).", IXML.Ambiente.PercorsoFileTemporanei))
             IXML.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errori
         End If
 
@@ -221,7 +221,7 @@ Module MainModule
                 ' Folder setup failures stop processing.
                 IXML.Ambiente.ImpostaPercorsi()
             Catch ex As Exception
-                IXML.AddMessaggioConTimestamp(3,, String.Format("Non è stato possibile predisporre le cartelle all'iterno del percorso di lavoro ({0}). Verificare quanto eventualmente specificato nel nodo <PercorsoFileTemporanei>. L'errore riscontrato è: {1}", IXML.Ambiente.PercorsoFileTemporanei, ex.Message))
+                IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, String.Format("Non è stato possibile predisporre le cartelle all'iterno del percorso di lavoro ({0}). Verificare quanto eventualmente specificato nel nodo <PercorsoFileTemporanei>. L'errore riscontrato è: {1}", IXML.Ambiente.PercorsoFileTemporanei, ex.Message))
                 IXML.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errori
             End Try
         End If
@@ -231,7 +231,7 @@ Module MainModule
             Try
                 IXML.Ambiente.GestioneProxy()
             Catch ex As Exception
-                IXML.AddMessaggioConTimestamp(2,, String.Format("Non è stato possibile impostare correttamente il proxy di rete per la connessione a Internet: si tenta comunque l'elaborazione. Verificare il contenuto del nodo <ProxyRete>. L'errore riscontrato è: {0}", ex.Message))
+                IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Attenzione,, String.Format("Non è stato possibile impostare correttamente il proxy di rete per la connessione a Internet: si tenta comunque l'elaborazione. Verificare il contenuto del nodo <ProxyRete>. L'errore riscontrato è: {0}", ex.Message))
                 ' Proxy problems do not stop the run; processing is attempted without it.
                 IXML.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Avvisi
             End Try
@@ -243,7 +243,7 @@ Module MainModule
                 IXML.Ambiente.DownloadControlli()
             Catch ex As Exception
                 ' Without the downloaded controls no file can be checked.
-                IXML.AddMessaggioConTimestamp(3,, String.Format("Non è stato possibile scaricare i ""Controlli"" dal server LANDERIO di riferimento. L'errore riscontrato è: {0}", ex.Message))
+                IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, String.Format("Non è stato possibile scaricare i ""Controlli"" dal server LANDERIO di riferimento. L'errore riscontrato è: {0}", ex.Message))
                 IXML.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errori
             End Try
         End If
@@ -252,7 +252,7 @@ Module MainModule
         If IXML.Ambiente.RitornoProgramma <> XmlInterface.RitorniProgramma.Errori AndAlso ControlVersion <> IXML.Ambiente.UniEmensIndex.Versione.VersSFTW Then
             ' Reached only when the controls were downloaded, because the index version comes from
             ' that download. Any mismatch stops all processing.
-            IXML.AddMessaggioConTimestamp(3,, String.Format("La versione del software in uso ({0}) non corrisponde all'ultima rilasciata da LANDERIO ({1}). E' necessario ottenere la versione corretta ed aggiornata del software.", ControlVersion, IXML.Ambiente.UniEmensIndex.Versione.VersSFTW))
+            IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, String.Format("La versione del software in uso ({0}) non corrisponde all'ultima rilasciata da LANDERIO ({1}). E' necessario ottenere la versione corretta ed aggiornata del software.", ControlVersion, IXML.Ambiente.UniEmensIndex.Versione.VersSFTW))
             IXML.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errori
         End If
 
@@ -289,7 +289,7 @@ Module MainModule
                 FilesDaElaborare = System.IO.Directory.GetFiles(IXML.FileDaElaborare.Percorso, IXML.FileDaElaborare.MascheraFile, IO.SearchOption.TopDirectoryOnly)
             Catch ex As Exception
                 ' A folder that cannot be read stops the run; the job file is still written back.
-                IXML.AddMessaggioConTimestamp(3,, String.Format("Il percorso specificato nel nodo <Percorso> ({0}) non è risultato valido, o non è accessibile dal programma. L'errore riscontrato è: {1}", IXML.FileDaElaborare.Percorso, ex.Message))
+                IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, String.Format("Il percorso specificato nel nodo <Percorso> ({0}) non è risultato valido, o non è accessibile dal programma. L'errore riscontrato è: {1}", IXML.FileDaElaborare.Percorso, ex.Message))
                 IXML.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errori
                 FilesDaElaborare = New String() {}
             End Try
@@ -336,7 +336,7 @@ Module MainModule
                                 ' from the previous file cannot be picked up.
                                 IXML.Ambiente.PulisciCartelleCC()
                             Catch ex As Exception
-                                IXML.AddMessaggioConTimestamp(3,, DumpException(ex))
+                                IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, DumpException(ex))
                                 ' A cleanup failure stops this file only.
                                 ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                             End Try
@@ -360,7 +360,7 @@ Module MainModule
                                     ' below keeps it from being used.
                                     inputXDoc = System.Xml.Linq.XDocument.Load(IXML.Ambiente.File_UNIEMENSInputFilePath)
                                 Catch ex As Exception
-                                    IXML.AddMessaggioConTimestamp(3,, String.Format("Il file da elaborare {0} non sembra essere in formato XML valido. Dettagli dell'errore: {1}", IXML.Ambiente.File_UNIEMENSInputFilePath, ex.Message))
+                                    IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, String.Format("Il file da elaborare {0} non sembra essere in formato XML valido. Dettagli dell'errore: {1}", IXML.Ambiente.File_UNIEMENSInputFilePath, ex.Message))
                                     ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End Try
 
@@ -379,7 +379,7 @@ Module MainModule
                                 ' Integrity is checked against the agency at each checkpoint;
                                 ' failure stops this file.
                                 If Not DCBL.VerificaIntegritaControlli(IXML, IsInterop, DC_Checkpoints.Start) Then
-                                    IXML.AddMessaggioConTimestamp(3,, System.Configuration.ConfigurationManager.AppSettings.Get("DC_ErrMsg"))
+                                    IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, System.Configuration.ConfigurationManager.AppSettings.Get("DC_ErrMsg"))
                                     ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End If
                             End If
@@ -393,7 +393,7 @@ Module MainModule
                                 ' validated instead and the file is downgraded to warnings rather
                                 ' than stopped.
                                 If Not wf.ImpostaTCTL() Then
-                                    IXML.AddMessaggioConTimestamp(2,, "La fase preliminare di trasformazione TCTL non è andata a buon fine: si tenta comunque la prosecuzione dell'elaborazione")
+                                    IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Attenzione,, "La fase preliminare di trasformazione TCTL non è andata a buon fine: si tenta comunque la prosecuzione dell'elaborazione")
                                     ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi
                                     le = IXML.Ambiente.File_UNIEMENSInputFilePath
                                 Else
@@ -423,12 +423,12 @@ Module MainModule
                                         ' details from File_LOGPath.
                                         ThisFile.ErroriValidazione.Restore(IXML.Ambiente.File_LOGPath)
                                         IXML.Riepilogo.FlussiNonValidi += 1
-                                        IXML.AddMessaggioConTimestamp(3,, "Non è stato possibile validare il file di input nei confronti dello ""Schema di IN"": l'elaborazione non può continuare.")
-                                        IXML.AddMessaggioConTimestamp(3,, ThisFile.ErroriValidazioneAsString)
+                                        IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, "Non è stato possibile validare il file di input nei confronti dello ""Schema di IN"": l'elaborazione non può continuare.")
+                                        IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, ThisFile.ErroriValidazioneAsString)
                                         ThisFile.RC = XmlInterface.CodiciRitorno.ErroriBloccanti
                                     End If
                                 Catch ex As Exception
-                                    IXML.AddMessaggioConTimestamp(3,, DumpException(ex))
+                                    IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, DumpException(ex))
                                     ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End Try
                             End If
@@ -438,7 +438,7 @@ Module MainModule
                             If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' Avvio della Macro Fase
                                 If Not DCBL.VerificaIntegritaControlli(IXML, IsInterop, DC_Checkpoints.CaratteristicheContributive) Then
-                                    IXML.AddMessaggioConTimestamp(3,, System.Configuration.ConfigurationManager.AppSettings.Get("DC_ErrMsg"))
+                                    IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, System.Configuration.ConfigurationManager.AppSettings.Get("DC_ErrMsg"))
                                     ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End If
                             End If
@@ -448,7 +448,7 @@ Module MainModule
 
                                 If Not wf.RecuperaCC() Then
                                     ' Errori bloccanti, mi fermo e mostro come esito BLOCCANTI
-                                    IXML.AddMessaggioConTimestamp(3,, "Non è stato possibile recuperare le Caratteristiche Contributive e/o validare l'Anagrafica Aziendale: l'elaborazione non può continuare.")
+                                    IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, "Non è stato possibile recuperare le Caratteristiche Contributive e/o validare l'Anagrafica Aziendale: l'elaborazione non può continuare.")
                                     ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                     ' If the agency returned an error response, the outcome
                                     ' becomes a blocking data error with its details, instead of
@@ -466,7 +466,7 @@ Module MainModule
                             ' This step is not gated on RC and runs for every file. z receives the
                             ' output folder used by the export, security and content steps.
                             If Not wf.ImpostaPercorsoOutput(ThisFile, z) Then
-                                IXML.AddMessaggioConTimestamp(3,, String.Format("Si è verificato un errore durante l'impostazione del percorso di output per ""{0}""", ThisFile.NomeFile))
+                                IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, String.Format("Si è verificato un errore durante l'impostazione del percorso di output per ""{0}""", ThisFile.NomeFile))
                                 ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                             End If
                             ' }}}
@@ -476,7 +476,7 @@ Module MainModule
                             If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' Export failures stop the file.
                                 If Not wf.ExportCCData(z) Then
-                                    IXML.AddMessaggioConTimestamp(3,, String.Format("Si è verificato un errore durante la creazione dei file di export delle Caratteristiche Contributive per ""{0}"": l'elaborazione non può continuare.", ThisFile.NomeFile))
+                                    IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, String.Format("Si è verificato un errore durante la creazione dei file di export delle Caratteristiche Contributive per ""{0}"": l'elaborazione non può continuare.", ThisFile.NomeFile))
                                     ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End If
                             End If
@@ -487,7 +487,7 @@ Module MainModule
                             If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' Avvio della Macro Fase
                                 If Not DCBL.VerificaIntegritaControlli(IXML, IsInterop, DC_Checkpoints.ControlliEstesi) Then
-                                    IXML.AddMessaggioConTimestamp(3,, System.Configuration.ConfigurationManager.AppSettings.Get("DC_ErrMsg"))
+                                    IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, System.Configuration.ConfigurationManager.AppSettings.Get("DC_ErrMsg"))
                                     ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End If
                             End If
@@ -518,7 +518,7 @@ Module MainModule
                                                     ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                             End Select
                                         Else
-                                            IXML.AddMessaggioConTimestamp(3,, "La fase dei Controlli Estesi è terminata con avvisi o errori, ma il relativo file di esito non è stato trovato: l'elaborazione non può continuare.")
+                                            IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, "La fase dei Controlli Estesi è terminata con avvisi o errori, ma il relativo file di esito non è stato trovato: l'elaborazione non può continuare.")
                                             ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                         End If
                                 End Select
@@ -549,7 +549,7 @@ Module MainModule
                                 If Not DCBL.VerificaIntegritaControlli(IXML, IsInterop, DC_Checkpoints.Zippatura) Then
                                     ' Failing the zip integrity check stops the file even if it
                                     ' was forced.
-                                    IXML.AddMessaggioConTimestamp(3,, System.Configuration.ConfigurationManager.AppSettings.Get("DC_ErrMsg"))
+                                    IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, System.Configuration.ConfigurationManager.AppSettings.Get("DC_ErrMsg"))
                                     ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End If
                             End If
@@ -567,7 +567,7 @@ Module MainModule
                                 ' with False and the full receipt with True, and the stylesheets
                                 ' are chosen by IsInterop.
                                 If Not (wf.RicevutaOK(XSLTvars_RicevutaOKStylesheetPath, False) And wf.RicevutaOK(XSLTvars_RicevutaStylesheetPath, True)) Then
-                                    IXML.AddMessaggioConTimestamp(3,, "Non è stato possibile generare o validare la ""Ricevuta"": l'elaborazione non può continuare.")
+                                    IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, "Non è stato possibile generare o validare la ""Ricevuta"": l'elaborazione non può continuare.")
                                     ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End If
                             End If
@@ -586,7 +586,7 @@ Module MainModule
                             If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.OKConForzatura Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' Runs only for files that reached an accepted outcome.
                                 If Not wf.SecurityOK(ThisFile, z, NowTimestamp) Then
-                                    IXML.AddMessaggioConTimestamp(3,, String.Format("Non è stato possibile generare il file di output per ""{0}"": l'elaborazione non può continuare.", ThisFile.NomeFile))
+                                    IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, String.Format("Non è stato possibile generare il file di output per ""{0}"": l'elaborazione non può continuare.", ThisFile.NomeFile))
                                     ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End If
                             End If
@@ -595,7 +595,7 @@ Module MainModule
                             If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.OKConForzatura Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' Uses the same output folder and timestamp as the security step.
                                 If Not wf.ScriviContenutoUniEM(ThisFile, z, NowTimestamp) Then
-                                    IXML.AddMessaggioConTimestamp(3,, String.Format("Non è stato possibile generare i file di contenuto per ""{0}"": l'elaborazione non può continuare.", ThisFile.NomeFile))
+                                    IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, String.Format("Non è stato possibile generare i file di contenuto per ""{0}"": l'elaborazione non può continuare.", ThisFile.NomeFile))
                                     ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End If
                             End If
@@ -614,25 +614,25 @@ Module MainModule
                             IXML.Riepilogo.FlussiForzati += IIf(ThisFile.RC = XmlInterface.CodiciRitorno.OKConForzatura, 1, 0)
                         Else
                             ' Files with another extension are reported and not counted.
-                            IXML.AddMessaggioConTimestamp(2,, String.Format("Il file {0}, presente nel percorso di elaborazione {1}, è stato scartato in quanto la sua estensione non è "".xml""", Singolo, IXML.FileDaElaborare.Percorso))
+                            IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Attenzione,, String.Format("Il file {0}, presente nel percorso di elaborazione {1}, è stato scartato in quanto la sua estensione non è "".xml""", Singolo, IXML.FileDaElaborare.Percorso))
                         End If
                         '  }}}
                     Else
                         ' Escluso 
                         IXML.Riepilogo.FlussiEsclusi += 1
                         ' Excluded files only raise FlussiEsclusi and get no outcome record.
-                        IXML.AddMessaggioConTimestamp(1,, String.Format("Il file {0}, presente nel percorso di elaborazione {1}, è stato scartato in quanto specificato nelle Eccezioni", Singolo, IXML.FileDaElaborare.Percorso))
+                        IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Info,, String.Format("Il file {0}, presente nel percorso di elaborazione {1}, è stato scartato in quanto specificato nelle Eccezioni", Singolo, IXML.FileDaElaborare.Percorso))
                     End If
                     ' }}}
                 Catch ex As IO.InvalidDataException
                     ' A file that throws here gets no outcome record and is not counted in
                     ' FlussiElaborati, only in an error counter. The loop then goes on with the
                     ' next file.
-                    IXML.AddMessaggioConTimestamp(3,, ex.Message)
+                    IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, ex.Message)
                     IXML.Riepilogo.FlussiConErroriBloccanti += 1
                 Catch ex As Exception
                     ' The full exception chain is logged for unexpected errors.
-                    IXML.AddMessaggioConTimestamp(3,, String.Format("Si è verificato un errore non previsto durante l'elaborazione del file ""{0}"": {1}", Singolo, DumpException(ex)))
+                    IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, String.Format("Si è verificato un errore non previsto durante l'elaborazione del file ""{0}"": {1}", Singolo, DumpException(ex)))
                     IXML.Riepilogo.FlussiConErroriApplicativi += 1
                 End Try
             Next
@@ -652,7 +652,7 @@ Module MainModule
             IO.Directory.Delete(IXML.Ambiente.PercorsoFileTemporanei, True)
         Catch ex As Exception
             ' Manual cleanup is suggested because the temporary folder would otherwise remain.
-            IXML.AddMessaggioConTimestamp(3,, String.Format("Non è stato possibile eliminare il percorso temporaneo di lavoro {0}, l'errore riscontrato è ""{1}"": si consiglia la pulizia manuale per evitare l'accumulo di file obsoleti.", IXML.Ambiente.PercorsoFileTemporanei, ex.Message))
+            IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, String.Format("Non è stato possibile eliminare il percorso temporaneo di lavoro {0}, l'errore riscontrato è ""{1}"": si consiglia la pulizia manuale per evitare l'accumulo di file obsoleti.", IXML.Ambiente.PercorsoFileTemporanei, ex.Message))
             If IXML.Ambiente.RitornoProgramma <> XmlInterface.RitorniProgramma.Errori Then IXML.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Avvisi
         End Try
         ' }}}

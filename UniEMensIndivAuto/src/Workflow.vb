@@ -1042,7 +1042,7 @@ Public Class Workflow
         Next
 
         'CARCO-51
-        If ee.RC = 5 Then
+        If ee.RC = CodiciRitorno.OKConForzatura Then
             ImpostaNomeFile = ImpostaNomeFile & "_FZ_" & Year(nowRef) & Format(Month(nowRef), "00") & Format(Day(nowRef), "00") & Format(Hour(nowRef), "00") & Format(Minute(nowRef), "00")
         Else
             ImpostaNomeFile = ImpostaNomeFile & "_" & Year(nowRef) & Format(Month(nowRef), "00") & Format(Day(nowRef), "00") & Format(Hour(nowRef), "00") & Format(Minute(nowRef), "00")
