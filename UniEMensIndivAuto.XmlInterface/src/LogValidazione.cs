@@ -294,14 +294,14 @@ namespace UniEMensIndivAuto.XmlInterface
                         xnDenuncia.Attributes.Append(a);
                     }
 
-                    bool xn2Appended = false;
-                    XmlNode xn2 = xnDenuncia.SelectSingleNode("Forzature");
-                    if (xn2 == null)
+                    bool xnForzatureDaInserire = false;
+                    XmlNode xnForzature = xnDenuncia.SelectSingleNode("Forzature");
+                    if (xnForzature == null)
                     {
                         // The Forzature node is created detached and is inserted only after its
                         // Forzatura child is filled in.
-                        xn2 = doc.CreateNode(XmlNodeType.Element, "", "Forzature", "");
-                        xn2Appended = true;
+                        xnForzature = doc.CreateNode(XmlNodeType.Element, "", "Forzature", "");
+                        xnForzatureDaInserire = true;
                     }
                     // Text from " (" onward is dropped before looking up and storing. For
                     // example, "ABC (note)" is stored as "ABC".
@@ -311,18 +311,18 @@ namespace UniEMensIndivAuto.XmlInterface
                     }
                     // Apostrophes are removed so the code can sit inside the single-quoted XPath
                     // literal.
-                    XmlNode xn3 = xn2.SelectSingleNode(String.Format("Forzatura[.='{0}']", codiceErroreForzato.Replace("'","")));
+                    XmlNode xnForzatura = xnForzature.SelectSingleNode(String.Format("Forzatura[.='{0}']", codiceErroreForzato.Replace("'","")));
                     //il codice dell'errore forzato viene messo sul flusso in modo tale da non accorpare gli errori che richiedono forzature diverse nello stesso documento
-                    if (xn3 == null)
+                    if (xnForzatura == null)
                     {
-                        xn3 = doc.CreateNode(XmlNodeType.Element, "", "Forzatura", "");
-                        xn3.InnerText = codiceErroreForzato;
-                        xn2.AppendChild(xn3);
+                        xnForzatura = doc.CreateNode(XmlNodeType.Element, "", "Forzatura", "");
+                        xnForzatura.InnerText = codiceErroreForzato;
+                        xnForzature.AppendChild(xnForzatura);
                     }
-                    if (xn2Appended)
+                    if (xnForzatureDaInserire)
                     {
                         // Forzature is placed as the first child of the declaration.
-                        xnDenuncia.InsertBefore(xn2, xnDenuncia.FirstChild);
+                        xnDenuncia.InsertBefore(xnForzature, xnDenuncia.FirstChild);
                     }
 
                     string forzatoSavePath = String.Empty;

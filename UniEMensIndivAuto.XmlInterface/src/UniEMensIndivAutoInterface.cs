@@ -259,16 +259,16 @@ namespace UniEMensIndivAuto.XmlInterface
                         // ai precedenti errori richiesti per forzatura (nel caso in cui infatti non fosse presente, sarebbe il segnale
                         // di un errore di tipo nuovo, non riscontrato durante la precedente elaborazione e, quindi, non richiesto
                         // per la forzatura dall'utente)
-                        var vCodErrori = erroreAttuale.Chiavi.FirstOrDefault(c => c.valore.Equals("Cod. Errore"));
+                        var chiaveCodErrore = erroreAttuale.Chiavi.FirstOrDefault(c => c.valore.Equals("Cod. Errore"));
                         // Only blocking errors (gravita "2") are considered here; the other
                         // severities are not forced.
                         string codErroreAttuale = string.Empty;
 
-                        if (vCodErrori != null)
+                        if (chiaveCodErrore != null)
                         {
                             // An error without a "Cod. Errore" key cannot be tied to the earlier
                             // run, so it is not forced and the run return code becomes warnings.
-                            codErroreAttuale = vCodErrori.Value;
+                            codErroreAttuale = chiaveCodErrore.Value;
 
                             // Matching relies on the Equals of the error type against the errors
                             // saved in the request; an error that is not found counts as new and

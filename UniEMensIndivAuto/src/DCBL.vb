@@ -200,8 +200,8 @@ Public Class DCBL
             req.Versione = Versione
             ' This fiscal code comes from the input flow. Later checkpoints read it from the
             ' receipt or check files and stop processing if it differs.
-            Dim personaTemp As String = EstraiCFPersonaMittente(xi, isEmens, xi.Ambiente.File_UNIEMENSInputFilePath)
-            req.CFPersonaMittente = personaTemp
+            Dim cfPersonaMittente As String = EstraiCFPersonaMittente(xi, isEmens, xi.Ambiente.File_UNIEMENSInputFilePath)
+            req.CFPersonaMittente = cfPersonaMittente
 
             Dim certHelp As ResponseCert = New ResponseCert()
 
@@ -213,7 +213,7 @@ Public Class DCBL
                 ' CommunicationException, up to three more calls are made without a proxy. Other
                 ' exceptions are retried until the third attempt, then rethrown.
                 Dim totcRetry As Integer = 3
-                Dim totcRetryLegacyProxy As Integer = 0
+                Dim chiamateEffettuate As Integer = 0
                 Dim icalldc As Integer = 0
                 Dim icalldcLegacy As Integer = 0
 
@@ -362,10 +362,10 @@ Public Class DCBL
                 ' Counts the calls made in the last phase used. Three failed direct calls followed
                 ' by success on the second no-proxy call give 2; with no fallback it is the direct
                 ' count.
-                totcRetryLegacyProxy = IIf(icalldcLegacy > 0, icalldcLegacy, icalldc)
+                chiamateEffettuate = IIf(icalldcLegacy > 0, icalldcLegacy, icalldc)
 
-                PlainLogger.PlainLogger.Log(PlainLogger.PlainLogger.LOG_LEVEL.Info, String.Format("Fine metodo (totcRetry={0})", totcRetryLegacyProxy))
-                xi.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Info, True, String.Format("Fine metodo VerificaIntegritaControlliWCF (totcRetry={0})", totcRetryLegacyProxy))
+                PlainLogger.PlainLogger.Log(PlainLogger.PlainLogger.LOG_LEVEL.Info, String.Format("Fine metodo (totcRetry={0})", chiamateEffettuate))
+                xi.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Info, True, String.Format("Fine metodo VerificaIntegritaControlliWCF (totcRetry={0})", chiamateEffettuate))
 
                 ' ErrorCode 0 is the service's confirmation that the hashes match the declared
                 ' version.
@@ -380,7 +380,7 @@ Public Class DCBL
 
                     ' The fiscal code, request and response are stored only after confirmation.
                     ' Every later checkpoint compares against these values.
-                    _cache.CFPersonaMittente = personaTemp
+                    _cache.CFPersonaMittente = cfPersonaMittente
 
                     _cache.SaveCollection(Collezione, _
                                           req, _
@@ -727,11 +727,11 @@ Public Class DCBL
 
         If VerificaIntegritaControlliCache Then
 
-            Dim personaTemp As String = EstraiCFPersonaMittente(xi, isEmens, inputFile)
+            Dim cfPersonaMittente As String = EstraiCFPersonaMittente(xi, isEmens, inputFile)
 
             ' Equals is an exact, case-sensitive comparison, so a code differing only in case also
             ' stops processing.
-            VerificaIntegritaControlliCache = _cache.CFPersonaMittente.Equals(personaTemp)
+            VerificaIntegritaControlliCache = _cache.CFPersonaMittente.Equals(cfPersonaMittente)
 
             If VerificaIntegritaControlliCache Then
                 Dim Versione As String = String.Empty
@@ -748,9 +748,9 @@ Public Class DCBL
             Else
                 PlainLogger.PlainLogger.Log(PlainLogger.PlainLogger.LOG_LEVEL.Error, _
                                         String.Format("Il dato CFPersonaMittente risulta modificato durante il processo! Era ""{0}"" ed ora appare ""{1}"", l'elaborazione non può continuare.", _
-                                                          _cache.CFPersonaMittente, personaTemp))
+                                                          _cache.CFPersonaMittente, cfPersonaMittente))
 
-                xi.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore, False, String.Format("Il dato CFPersonaMittente risulta modificato durante il processo! Era ""{0}"" ed ora appare ""{1}"", l'elaborazione non può continuare.", _cache.CFPersonaMittente, personaTemp))
+                xi.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore, False, String.Format("Il dato CFPersonaMittente risulta modificato durante il processo! Era ""{0}"" ed ora appare ""{1}"", l'elaborazione non può continuare.", _cache.CFPersonaMittente, cfPersonaMittente))
                 xi.Ambiente.RitornoProgramma = XmlInterface.RitorniProgramma.Errori
                 VerificaIntegritaControlliCache = False
             End If

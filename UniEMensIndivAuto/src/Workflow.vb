@@ -1385,31 +1385,31 @@ Public Class Workflow
         ExportCCDataByMode = False
         Try
 
-            Dim csvFileName, htmlFileName, r_Uniem_fileName, nameaux As String
+            Dim csvFileName, htmlFileName, htmlXsltPath, csvXsltPath As String
             csvFileName = String.Empty
             htmlFileName = String.Empty
-            r_Uniem_fileName = String.Empty
-            nameaux = String.Empty
+            htmlXsltPath = String.Empty
+            csvXsltPath = String.Empty
 
             Select Case Mode
                 Case CCExportMode.PosContributiva
-                    nameaux = _xi.Ambiente.File_CCViewerExportCSVPosContributiva
-                    r_Uniem_fileName = _xi.Ambiente.File_CCViewerPosContributiva
+                    csvXsltPath = _xi.Ambiente.File_CCViewerExportCSVPosContributiva
+                    htmlXsltPath = _xi.Ambiente.File_CCViewerPosContributiva
                     csvFileName = System.IO.Path.Combine(percorsoOutput, String.Format("{0}_CCExport_PosContributiva.csv", System.IO.Path.GetFileNameWithoutExtension(_xi.Ambiente.File_UNIEMENSInputFilePath)))
                     htmlFileName = System.IO.Path.Combine(percorsoOutput, String.Format("{0}_CCExport_PosContributiva.html", System.IO.Path.GetFileNameWithoutExtension(_xi.Ambiente.File_UNIEMENSInputFilePath)))
                 Case CCExportMode.EMens 'CARCO54
-                    nameaux = _xi.Ambiente.File_CCViewerExportCSVPosContributiva
-                    r_Uniem_fileName = _xi.Ambiente.File_CCViewerPosContributiva
+                    csvXsltPath = _xi.Ambiente.File_CCViewerExportCSVPosContributiva
+                    htmlXsltPath = _xi.Ambiente.File_CCViewerPosContributiva
                     csvFileName = System.IO.Path.Combine(percorsoOutput, String.Format("{0}_CCExport_EMens.csv", System.IO.Path.GetFileNameWithoutExtension(_xi.Ambiente.File_UNIEMENSInputFilePath)))
                     htmlFileName = System.IO.Path.Combine(percorsoOutput, String.Format("{0}_CCExport_EMens.html", System.IO.Path.GetFileNameWithoutExtension(_xi.Ambiente.File_UNIEMENSInputFilePath)))
                 Case CCExportMode.PosSportSpett
-                    nameaux = _xi.Ambiente.File_CCViewerExportCSVPosSportSpett
-                    r_Uniem_fileName = _xi.Ambiente.File_CCViewerPosSportSpett
+                    csvXsltPath = _xi.Ambiente.File_CCViewerExportCSVPosSportSpett
+                    htmlXsltPath = _xi.Ambiente.File_CCViewerPosSportSpett
                     csvFileName = System.IO.Path.Combine(percorsoOutput, String.Format("{0}_CCExport_PosSportSpett.csv", System.IO.Path.GetFileNameWithoutExtension(_xi.Ambiente.File_UNIEMENSInputFilePath)))
                     htmlFileName = System.IO.Path.Combine(percorsoOutput, String.Format("{0}_CCExport_PosSportSpett.html", System.IO.Path.GetFileNameWithoutExtension(_xi.Ambiente.File_UNIEMENSInputFilePath)))
                 Case CCExportMode.PosDMAG
-                    nameaux = _xi.Ambiente.File_CCViewerExportCSVPosDMAG
-                    r_Uniem_fileName = _xi.Ambiente.File_CCViewerPosDMAG
+                    csvXsltPath = _xi.Ambiente.File_CCViewerExportCSVPosDMAG
+                    htmlXsltPath = _xi.Ambiente.File_CCViewerPosDMAG
                     csvFileName = System.IO.Path.Combine(percorsoOutput, String.Format("{0}_CCExport_PosDMAG.csv", System.IO.Path.GetFileNameWithoutExtension(_xi.Ambiente.File_UNIEMENSInputFilePath)))
                     htmlFileName = System.IO.Path.Combine(percorsoOutput, String.Format("{0}_CCExport_PosDMAG.html", System.IO.Path.GetFileNameWithoutExtension(_xi.Ambiente.File_UNIEMENSInputFilePath)))
             End Select
@@ -1435,7 +1435,7 @@ Public Class Workflow
                 Dim exportXslt As New XslCompiledTransform
 
                 Dim resolver = New XmlUrlResolver()
-                exportXslt.Load(nameaux, xslSettings, resolver)
+                exportXslt.Load(csvXsltPath, xslSettings, resolver)
                 exportXslt.Transform(ccFileName, xslArgs, writer)
             End Using
 
@@ -1461,7 +1461,7 @@ Public Class Workflow
                 'utilizzato un'altra istanza per non conflingere nella trasformazione di CC in CC enhanchend. 
                 Dim loadXslt As New XslCompiledTransform
                 Dim loadResolver = New XmlUrlResolver()
-                loadXslt.Load(r_Uniem_fileName, xslSettings, loadResolver)
+                loadXslt.Load(htmlXsltPath, xslSettings, loadResolver)
                 ' Transform(String, String) writes straight to the temp file. The HTML is produced
                 ' only when the CSV exists.
                 loadXslt.Transform(ccFileName, _xi.Ambiente.File_CCViewerLoadTempFile)

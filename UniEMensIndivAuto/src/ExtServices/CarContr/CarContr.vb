@@ -176,7 +176,7 @@ Namespace ExtServices.CarContr
             Dim dsReturn As DataSet
             Dim dtCC As DataTable
             Dim iteratorNewCC As XPathNodeIterator
-            Dim matricola As String, annomesegiorno As String, anno As String, mese As String
+            Dim matricola As String, annoMeseDenuncia As String, anno As String, mese As String
 
             dsReturn = New DataSet
             dtCC = New DataTable
@@ -191,12 +191,12 @@ Namespace ExtServices.CarContr
                 matricola = iteratorNewCC.Current.ToString()
                 ' AnnoMeseDenuncia is read two levels above Matricola, as a sibling of
                 ' PosContributiva.
-                annomesegiorno = iteratorNewCC.Current.SelectSingleNode("../../AnnoMeseDenuncia").ToString()
-                If matricola <> "" And annomesegiorno <> "" Then
+                annoMeseDenuncia = iteratorNewCC.Current.SelectSingleNode("../../AnnoMeseDenuncia").ToString()
+                If matricola <> "" And annoMeseDenuncia <> "" Then
                     ' Characters 1-4 give the year and 6-7 the month; the fifth is skipped. This
                     ' table has no key, so repeated Matricola entries give one row each.
-                    anno = Mid(annomesegiorno, 1, 4)
-                    mese = Mid(annomesegiorno, 6, 2)
+                    anno = Mid(annoMeseDenuncia, 1, 4)
+                    mese = Mid(annoMeseDenuncia, 6, 2)
                     dtCC.Rows.Add(matricola, anno, mese)
                 End If
             End While
@@ -718,79 +718,79 @@ Namespace ExtServices.CarContr
                                 If response.carContrUniEmensList.Count() > 0 Then
                                     Log(LOG_LEVEL.INFO, String.Format("{0} CC ritornate", response.carContrUniEmensList.Count))
 
-                                    Dim DtT1 As DataTable
-                                    Dim DrR1 As DataRow
+                                    Dim dtRisposta As DataTable
+                                    Dim drRisposta As DataRow
                                     With response
                                         'carico i dati in un datatable
-                                        DtT1 = New DataTable
-                                        Dim DcW1 As DataColumn
-                                        DcW1 = New DataColumn
-                                        DcW1.ColumnName = "Matricola"
-                                        DtT1.Columns.Add(DcW1)
+                                        dtRisposta = New DataTable
+                                        Dim dcRisposta As DataColumn
+                                        dcRisposta = New DataColumn
+                                        dcRisposta.ColumnName = "Matricola"
+                                        dtRisposta.Columns.Add(dcRisposta)
 
-                                        DcW1 = New DataColumn
-                                        DcW1.ColumnName = "AnnoMese"
-                                        DtT1.Columns.Add(DcW1)
+                                        dcRisposta = New DataColumn
+                                        dcRisposta.ColumnName = "AnnoMese"
+                                        dtRisposta.Columns.Add(dcRisposta)
 
-                                        DcW1 = New DataColumn
-                                        DcW1.ColumnName = "CSC"
-                                        DtT1.Columns.Add(DcW1)
+                                        dcRisposta = New DataColumn
+                                        dcRisposta.ColumnName = "CSC"
+                                        dtRisposta.Columns.Add(dcRisposta)
 
-                                        DcW1 = New DataColumn
-                                        DcW1.ColumnName = "StringaCA"
-                                        DtT1.Columns.Add(DcW1)
+                                        dcRisposta = New DataColumn
+                                        dcRisposta.ColumnName = "StringaCA"
+                                        dtRisposta.Columns.Add(dcRisposta)
 
-                                        DcW1 = New DataColumn
-                                        DcW1.ColumnName = "ISTAT"
-                                        DtT1.Columns.Add(DcW1)
+                                        dcRisposta = New DataColumn
+                                        dcRisposta.ColumnName = "ISTAT"
+                                        dtRisposta.Columns.Add(dcRisposta)
 
-                                        DcW1 = New DataColumn
-                                        DcW1.ColumnName = "SedeZonale"
-                                        DtT1.Columns.Add(DcW1)
+                                        dcRisposta = New DataColumn
+                                        dcRisposta.ColumnName = "SedeZonale"
+                                        dtRisposta.Columns.Add(dcRisposta)
 
-                                        DcW1 = New DataColumn
-                                        DcW1.ColumnName = "SedeCompetente"
-                                        DtT1.Columns.Add(DcW1)
+                                        dcRisposta = New DataColumn
+                                        dcRisposta.ColumnName = "SedeCompetente"
+                                        dtRisposta.Columns.Add(dcRisposta)
 
-                                        DcW1 = New DataColumn
-                                        DcW1.ColumnName = "TipoAccentramento"
-                                        DtT1.Columns.Add(DcW1)
+                                        dcRisposta = New DataColumn
+                                        dcRisposta.ColumnName = "TipoAccentramento"
+                                        dtRisposta.Columns.Add(dcRisposta)
 
-                                        DcW1 = New DataColumn
-                                        DcW1.ColumnName = "Decorrenza"
-                                        DtT1.Columns.Add(DcW1)
+                                        dcRisposta = New DataColumn
+                                        dcRisposta.ColumnName = "Decorrenza"
+                                        dtRisposta.Columns.Add(dcRisposta)
 
-                                        DcW1 = New DataColumn
-                                        DcW1.ColumnName = "TipoCessazione"
-                                        DtT1.Columns.Add(DcW1)
+                                        dcRisposta = New DataColumn
+                                        dcRisposta.ColumnName = "TipoCessazione"
+                                        dtRisposta.Columns.Add(dcRisposta)
 
-                                        DcW1 = New DataColumn
-                                        DcW1.ColumnName = "DataCessazione"
-                                        DtT1.Columns.Add(DcW1)
+                                        dcRisposta = New DataColumn
+                                        dcRisposta.ColumnName = "DataCessazione"
+                                        dtRisposta.Columns.Add(dcRisposta)
 
-                                        DcW1 = New DataColumn
-                                        DcW1.ColumnName = "RaccUL"
-                                        DtT1.Columns.Add(DcW1)
+                                        dcRisposta = New DataColumn
+                                        dcRisposta.ColumnName = "RaccUL"
+                                        dtRisposta.Columns.Add(dcRisposta)
 
-                                        DcW1 = New DataColumn
-                                        DcW1.ColumnName = "CodiceFiscaleAzienda"
-                                        DtT1.Columns.Add(DcW1)
+                                        dcRisposta = New DataColumn
+                                        dcRisposta.ColumnName = "CodiceFiscaleAzienda"
+                                        dtRisposta.Columns.Add(dcRisposta)
 
-                                        DcW1 = New DataColumn
-                                        DcW1.ColumnName = "DataRichiesta"
-                                        DtT1.Columns.Add(DcW1)
+                                        dcRisposta = New DataColumn
+                                        dcRisposta.ColumnName = "DataRichiesta"
+                                        dtRisposta.Columns.Add(dcRisposta)
 
                                         ''carico i dati nella tabella dati
                                         For i = 0 To response.carContrUniEmensList.Count - 1
-                                            DrR1 = DtT1.NewRow
-                                            DrR1("Matricola") = response.carContrUniEmensList(i).Matricola
-                                            DrR1("AnnoMese") = response.carContrUniEmensList(i).AnnoMese
-                                            DrR1("CSC") = response.carContrUniEmensList(i).CSC
-                                            DrR1("StringaCA") = UpdateCA(response.carContrUniEmensList(i).StringaCA)
-                                            DrR1("ISTAT") = response.carContrUniEmensList(i).ISTAT
-                                            DrR1("SedeZonale") = response.carContrUniEmensList(i).SedeZonale
-                                            DrR1("SedeCompetente") = response.carContrUniEmensList(i).SedeCompetente
-                                            DrR1("TipoAccentramento") = response.carContrUniEmensList(i).TipoAccentramento
+                                            drRisposta = dtRisposta.NewRow
+                                            drRisposta("Matricola") = response.carContrUniEmensList(i).Matricola
+                                            drRisposta("AnnoMese") = response.carContrUniEmensList(i).AnnoMese
+                                            drRisposta("CSC") = response.carContrUniEmensList(i).CSC
+                                            drRisposta("StringaCA") = UpdateCA(response.carContrUniEmensList(i).StringaCA)
+                                            drRisposta("ISTAT") = response.carContrUniEmensList(i).ISTAT
+                                            drRisposta("SedeZonale") = response.carContrUniEmensList(i).SedeZonale
+                                            drRisposta("SedeCompetente") = response.carContrUniEmensList(i).SedeCompetente
+                                            drRisposta("TipoAccentramento") = response.carContrUniEmensList(i).TipoAccentramento
                                             ' Decorrenza is a DateTime, so Nothing here means
                                             ' DateTime.MinValue, and that value is written as an
                                             ' empty string.
@@ -798,46 +798,46 @@ Namespace ExtServices.CarContr
                                                 ' In a custom format, "/" is replaced by the current
                                                 ' culture's date separator, so the text written
                                                 ' depends on the machine's culture.
-                                                DrR1("Decorrenza") = response.carContrUniEmensList(i).Decorrenza.ToString("dd/MM/yyyy")
+                                                drRisposta("Decorrenza") = response.carContrUniEmensList(i).Decorrenza.ToString("dd/MM/yyyy")
                                             Else
-                                                DrR1("Decorrenza") = String.Empty
+                                                drRisposta("Decorrenza") = String.Empty
                                             End If
-                                            DrR1("TipoCessazione") = response.carContrUniEmensList(i).TipoCessazione
-                                            DrR1("DataCessazione") = response.carContrUniEmensList(i).DataCessazione
-                                            DrR1("RaccUL") = response.carContrUniEmensList(i).RaccUL
+                                            drRisposta("TipoCessazione") = response.carContrUniEmensList(i).TipoCessazione
+                                            drRisposta("DataCessazione") = response.carContrUniEmensList(i).DataCessazione
+                                            drRisposta("RaccUL") = response.carContrUniEmensList(i).RaccUL
 
-                                            DrR1("CodiceFiscaleAzienda") = response.carContrUniEmensList(i).CodiceFiscaleAzienda
+                                            drRisposta("CodiceFiscaleAzienda") = response.carContrUniEmensList(i).CodiceFiscaleAzienda
 
                                             If response.carContrUniEmensList(i).DataRichiesta <> Nothing Then
-                                                DrR1("DataRichiesta") = response.carContrUniEmensList(i).DataRichiesta.ToString("dd/MM/yyyy")
+                                                drRisposta("DataRichiesta") = response.carContrUniEmensList(i).DataRichiesta.ToString("dd/MM/yyyy")
                                             Else
-                                                DrR1("DataRichiesta") = String.Empty
+                                                drRisposta("DataRichiesta") = String.Empty
                                             End If
 
                                             Log(LOG_LEVEL.INFO, String.Format("CC #{0}", i + 1))
-                                            Log(LOG_LEVEL.INFO, String.Format("  Matricola={0}", DrR1("Matricola")))
-                                            Log(LOG_LEVEL.INFO, String.Format("  AnnoMese={0}", DrR1("AnnoMese")))
-                                            Log(LOG_LEVEL.INFO, String.Format("  CSC={0}", DrR1("CSC")))
-                                            Log(LOG_LEVEL.INFO, String.Format("  StringaCA={0}", DrR1("StringaCA")))
-                                            Log(LOG_LEVEL.INFO, String.Format("  ISTAT={0}", DrR1("ISTAT")))
-                                            Log(LOG_LEVEL.INFO, String.Format("  SedeZonale={0}", DrR1("SedeZonale")))
-                                            Log(LOG_LEVEL.INFO, String.Format("  SedeCompetente={0}", DrR1("SedeCompetente")))
-                                            Log(LOG_LEVEL.INFO, String.Format("  TipoAccentramento={0}", DrR1("TipoAccentramento")))
-                                            Log(LOG_LEVEL.INFO, String.Format("  Decorrenza={0}", DrR1("Decorrenza")))
-                                            Log(LOG_LEVEL.INFO, String.Format("  TipoCessazione={0}", DrR1("TipoCessazione")))
-                                            Log(LOG_LEVEL.INFO, String.Format("  DataCessazione={0}", DrR1("DataCessazione")))
-                                            Log(LOG_LEVEL.INFO, String.Format("  RaccUL={0}", DrR1("RaccUL")))
-                                            Log(LOG_LEVEL.INFO, String.Format("  CodiceFiscaleAzienda={0}", DrR1("CodiceFiscaleAzienda")))
-                                            Log(LOG_LEVEL.INFO, String.Format("  DataRichiesta={0}", DrR1("DataRichiesta")))
+                                            Log(LOG_LEVEL.INFO, String.Format("  Matricola={0}", drRisposta("Matricola")))
+                                            Log(LOG_LEVEL.INFO, String.Format("  AnnoMese={0}", drRisposta("AnnoMese")))
+                                            Log(LOG_LEVEL.INFO, String.Format("  CSC={0}", drRisposta("CSC")))
+                                            Log(LOG_LEVEL.INFO, String.Format("  StringaCA={0}", drRisposta("StringaCA")))
+                                            Log(LOG_LEVEL.INFO, String.Format("  ISTAT={0}", drRisposta("ISTAT")))
+                                            Log(LOG_LEVEL.INFO, String.Format("  SedeZonale={0}", drRisposta("SedeZonale")))
+                                            Log(LOG_LEVEL.INFO, String.Format("  SedeCompetente={0}", drRisposta("SedeCompetente")))
+                                            Log(LOG_LEVEL.INFO, String.Format("  TipoAccentramento={0}", drRisposta("TipoAccentramento")))
+                                            Log(LOG_LEVEL.INFO, String.Format("  Decorrenza={0}", drRisposta("Decorrenza")))
+                                            Log(LOG_LEVEL.INFO, String.Format("  TipoCessazione={0}", drRisposta("TipoCessazione")))
+                                            Log(LOG_LEVEL.INFO, String.Format("  DataCessazione={0}", drRisposta("DataCessazione")))
+                                            Log(LOG_LEVEL.INFO, String.Format("  RaccUL={0}", drRisposta("RaccUL")))
+                                            Log(LOG_LEVEL.INFO, String.Format("  CodiceFiscaleAzienda={0}", drRisposta("CodiceFiscaleAzienda")))
+                                            Log(LOG_LEVEL.INFO, String.Format("  DataRichiesta={0}", drRisposta("DataRichiesta")))
 
-                                            DtT1.Rows.Add(DrR1)
+                                            dtRisposta.Rows.Add(drRisposta)
                                         Next i
 
                                         ' DataTable.WriteXml needs a non-empty TableName. Each row
                                         ' is written as a PosContributiva element, and an existing
                                         ' file is overwritten.
-                                        DtT1.TableName = "PosContributiva"
-                                        DtT1.WriteXml(serviceResponsePath)
+                                        dtRisposta.TableName = "PosContributiva"
+                                        dtRisposta.WriteXml(serviceResponsePath)
 
                                         ' The return value depends on the file actually being
                                         ' present after the write.
@@ -922,13 +922,13 @@ Namespace ExtServices.CarContr
 
                     ' The appSettings key BindingWCF gives the endpoint configuration name used
                     ' for the client.
-                    Using x As New WS_CC.CaratteristicheContributiveClient(System.Configuration.ConfigurationManager.AppSettings.Get("BindingWCF"))
+                    Using client As New WS_CC.CaratteristicheContributiveClient(System.Configuration.ConfigurationManager.AppSettings.Get("BindingWCF"))
                         ' Each new client gets the certificate returned by ResponseCert.Response,
                         ' including those made for retries.
-                        x.ClientCredentials.ClientCertificate.Certificate = myRC.Response()
+                        client.ClientCredentials.ClientCertificate.Certificate = myRC.Response()
 
                         Log(LOG_LEVEL.INFO, String.Format("Chiamata #{0} a GetCaratteristicheContributiveList", retryFromMain))
-                        retVal = x.GetCaratteristicheContributiveList(request)
+                        retVal = client.GetCaratteristicheContributiveList(request)
                         Log(LOG_LEVEL.INFO, String.Format("Chiamata a GetCaratteristicheContributiveList effettuata"))
                     End Using
 
@@ -957,7 +957,7 @@ Namespace ExtServices.CarContr
                         Do While (continueAlternative) And (retryFromAlternative < maxRetries)
                             retryFromAlternative += 1
 
-                            Using x As New WS_CC.CaratteristicheContributiveClient(System.Configuration.ConfigurationManager.AppSettings.Get("BindingWCF"))
+                            Using client As New WS_CC.CaratteristicheContributiveClient(System.Configuration.ConfigurationManager.AppSettings.Get("BindingWCF"))
                                 ' Conserva il proxy predefinito in modo da ripristinarlo al termine dell'operazione
                                 Dim defaultProxy As IWebProxy
 
@@ -971,10 +971,10 @@ Namespace ExtServices.CarContr
                                     ' service call.
                                     System.Net.WebRequest.DefaultWebProxy = New WebProxy()
 
-                                    x.ClientCredentials.ClientCertificate.Certificate = myRC.Response()
+                                    client.ClientCredentials.ClientCertificate.Certificate = myRC.Response()
 
                                     Log(LOG_LEVEL.INFO, String.Format("Chiamata #{0} a GetCaratteristicheContributiveList", retryFromAlternative))
-                                    retVal = x.GetCaratteristicheContributiveList(request)
+                                    retVal = client.GetCaratteristicheContributiveList(request)
                                     Log(LOG_LEVEL.INFO, String.Format("Chiamata a GetCaratteristicheContributiveList effettuata"))
 
                                     If Not (retVal Is Nothing) Or (retVal Is Nothing And retryFromAlternative = maxRetries) Then

@@ -51,13 +51,13 @@ Public MustInherit Class CarContr2Base
     Public Shared Function Create(fileCCErrorResponsePath As String, fileXSLTUniemensCCPath As String) As CarContr2Base
         ' Every overload ends here, so callers always get a CarContr2 whatever the declared return
         ' type.
-        Dim ccrcc As CarContr2Base = New CarContr2
+        Dim istanza As CarContr2Base = New CarContr2
 
         ' Paths are stored as given; nothing here checks for Nothing or that the files exist.
-        ccrcc.CCErrorResponsePath = fileCCErrorResponsePath
-        ccrcc.XSLTUniemensCCPath = fileXSLTUniemensCCPath
+        istanza.CCErrorResponsePath = fileCCErrorResponsePath
+        istanza.XSLTUniemensCCPath = fileXSLTUniemensCCPath
 
-        Return ccrcc
+        Return istanza
     End Function
 
     Public MustOverride Function AssentiCC(inputFilePath As String) As Boolean

@@ -131,7 +131,7 @@ Namespace ExtServices.CarContrDMAG
                     ' the service.
                     Dim totDs As DataSet = GetDataSetCC(xi, inputFilePath, xi.Ambiente.File_XsltTrasformaDMAG, xi.Ambiente.File_CarContrDMAGPathDS)
                     'MODIIFCA 23/03/2016 - gestione delle chiamate in scaglioni                
-                    Dim numChiamateAlWS As Integer = System.Convert.ToInt32(Configuration.ConfigurationManager.AppSettings("PosAgriCC_Paginazione"))
+                    Dim elementiPerPagina As Integer = System.Convert.ToInt32(Configuration.ConfigurationManager.AppSettings("PosAgriCC_Paginazione"))
                     Dim numeroElemento As Integer = 0
                     nPagGroup = 1
                     Dim bStopError As Boolean = False
@@ -144,7 +144,7 @@ Namespace ExtServices.CarContrDMAG
                     ' size of 100 and 250 rows give pages of 100, 100 and 50.
                     For nEl As Integer = 0 To totDs.Tables(0).Rows.Count - 1
                         ' calcola il numero di blocchi con cui chiamare il WS
-                        If numeroElemento = numChiamateAlWS Then
+                        If numeroElemento = elementiPerPagina Then
                             ' chiama il WS e ripreparo il nuovo tmpDS vuoto
                             PlainLogger.PlainLogger.Log(LOG_LEVEL.INFO, String.Format("Paginazione: gruppo chiamate #{0} ({1} elementi) a CarContrPosDMAG (WCF)", nPagGroup, numeroElemento))
                             xi.AddMessaggioConTimestamp(GravitaMessaggio.INFO, True, String.Format("Paginazione: gruppo chiamate #{0} ({1} elementi) a CarContrPosDMAG (WCF)", nPagGroup, numeroElemento))
@@ -265,11 +265,11 @@ Namespace ExtServices.CarContrDMAG
                     Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateServerCertificate
 
                     ' The endpoint configuration name is read from the appSettings key BindingWCF.
-                    Using wsLSV As New UniEMensIndivAuto.WS_CC.CaratteristicheContributiveClient(Configuration.ConfigurationManager.AppSettings.Get("BindingWCF"))
-                        wsLSV.ClientCredentials.ClientCertificate.Certificate = regCert.Response
+                    Using client As New UniEMensIndivAuto.WS_CC.CaratteristicheContributiveClient(Configuration.ConfigurationManager.AppSettings.Get("BindingWCF"))
+                        client.ClientCredentials.ClientCertificate.Certificate = regCert.Response
                         PlainLogger.PlainLogger.Log(LOG_LEVEL.INFO, String.Format("Chiamata #{0} a CarContrPosDMAG (WCF)", cRetry))
                         xi.AddMessaggioConTimestamp(GravitaMessaggio.INFO, True, String.Format("Chiamata #{0} a CarContrPosDMAG (WCF)", cRetry))
-                        responseDataSet = wsLSV.CarContrPosDMAG(TimeStampRichiesta, datasetWS)
+                        responseDataSet = client.CarContrPosDMAG(TimeStampRichiesta, datasetWS)
                         PlainLogger.PlainLogger.Log(LOG_LEVEL.INFO, "Chiamata a CarContrPosDMAG effettuata")
                         xi.AddMessaggioConTimestamp(GravitaMessaggio.INFO, True, "Chiamata a CarContrPosDMAG effettuata")
 
