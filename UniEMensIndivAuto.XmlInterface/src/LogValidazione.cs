@@ -363,8 +363,7 @@ namespace UniEMensIndivAuto.XmlInterface
 
         public override string ToString()
         {
-            string s = String.Empty;
-            return s;
+            return String.Empty;
         }
     }
 

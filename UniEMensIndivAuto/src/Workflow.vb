@@ -507,7 +507,6 @@ Public Class Workflow
         Dim NumeroVersione As String = EnvironmentManager.GetConfiguredVersion()
 
         Dim argArrivoInps As Validatore.XSLTArgument
-        Dim TSArrivoInps As DateTime
 
         Dim argListe As XsltArgumentList = New XsltArgumentList()
         Dim xtW As XmlWriter = Nothing
@@ -546,10 +545,9 @@ Public Class Workflow
         End If
         'CARCO-12 End
         Try
-            TSArrivoInps = System.DateTime.Now
             ' Local time as yyyy-MM-ddTHH:mm:ss, with no time zone.
             argArrivoInps.Name = "oggi" : argArrivoInps.Value = Format(System.DateTime.Now, "yyyy-MM-ddTHH:mm:ss")
-            argListe.AddParam(argArrivoInps.Name, "", argArrivoInps.Value.ToString())
+            argListe.AddParam(argArrivoInps.Name, "", argArrivoInps.Value)
 
             Dim arg As Validatore.XSLTArgument
             ' Here "vers" is the configured program version and VersCtrl goes as "versctrl".
@@ -898,7 +896,6 @@ Public Class Workflow
         PlainLogger.PlainLogger.Log(LOG_LEVEL.Info, "Inizio metodo")
 
         Dim argArrivoInps As Validatore.XSLTArgument
-        Dim TSArrivoInps As DateTime
         Dim FileXSLTLocalPath As String = String.Empty
         Dim wr As XmlWriter = Nothing
 
@@ -913,9 +910,8 @@ Public Class Workflow
         End If
 
         Try
-            TSArrivoInps = System.DateTime.Now
             argArrivoInps.Name = "oggi" : argArrivoInps.Value = Format(System.DateTime.Now, "yyyy-MM-ddTHH:mm:ss")
-            argListe.AddParam(argArrivoInps.Name, "", argArrivoInps.Value.ToString())
+            argListe.AddParam(argArrivoInps.Name, "", argArrivoInps.Value)
 
             Dim arg As Validatore.XSLTArgument
             arg.Name = "vers"
@@ -1062,7 +1058,6 @@ Public Class Workflow
         Dim esito As Boolean
         PlainLogger.PlainLogger.Log(LOG_LEVEL.Info, String.Format("Inizio metodo: body={0}, NomeFileDaTrasmettere={1}, NomefileReplaceOK={2}, fRicevutaZIP={3}, isEmens={4}", body, NomeFileDaTrasmettere, NomefileReplaceOK, fRicevutaZIP, isEmens))
 
-        Dim sBase64 As String
         Dim wr As XmlWriter = Nothing
 
         Dim doc_save As New XmlDocument
@@ -1086,8 +1081,7 @@ Public Class Workflow
                 fisValido = False
             End Try
             If Not fisValido Then
-                Dim exceptionmessage As String = "ATTENZIONE: a causa di un problema interno al software il file non può essere generato: si prega di ripetere l'operazione."
-                Throw New Exception(exceptionmessage)
+                Throw New Exception("ATTENZIONE: a causa di un problema interno al software il file non può essere generato: si prega di ripetere l'operazione.")
             End If
 
             'ZIPPING AND CRIPT
@@ -1119,8 +1113,7 @@ Public Class Workflow
 
                 ' Base64 grows the data by 4/3, rounded up to whole 4-character groups: a
                 ' 1000-byte zip becomes 1336 characters.
-                sBase64 = Convert.ToBase64String(buffer, 0, buffer.Length)
-                nodealterato.InnerText = sBase64
+                nodealterato.InnerText = Convert.ToBase64String(buffer, 0, buffer.Length)
 
                 doc_save.Save(NomefileReplaceOK)
 
@@ -1434,8 +1427,7 @@ Public Class Workflow
             Using writer As TextWriter = File.CreateText(_xi.Ambiente.File_CCViewerExportTempFile)
                 Dim exportXslt As New XslCompiledTransform
 
-                Dim resolver = New XmlUrlResolver()
-                exportXslt.Load(csvXsltPath, xslSettings, resolver)
+                exportXslt.Load(csvXsltPath, xslSettings, New XmlUrlResolver())
                 exportXslt.Transform(ccFileName, xslArgs, writer)
             End Using
 
@@ -1460,8 +1452,7 @@ Public Class Workflow
 
                 'utilizzato un'altra istanza per non conflingere nella trasformazione di CC in CC enhanchend. 
                 Dim loadXslt As New XslCompiledTransform
-                Dim loadResolver = New XmlUrlResolver()
-                loadXslt.Load(htmlXsltPath, xslSettings, loadResolver)
+                loadXslt.Load(htmlXsltPath, xslSettings, New XmlUrlResolver())
                 ' Transform(String, String) writes straight to the temp file. The HTML is produced
                 ' only when the CSV exists.
                 loadXslt.Transform(ccFileName, _xi.Ambiente.File_CCViewerLoadTempFile)
@@ -1490,8 +1481,6 @@ Public Class Workflow
 
         Thread.CurrentThread.CurrentCulture.ClearCachedData()
 
-        Dim dummyOutput As CultureInfo
-
         ' Join blocks until RetrieveDefaultCulture has filled CR.Result, so the read below comes
         ' after the write.
         Dim S_Thread As New Threading.Thread(AddressOf RetrieveDefaultCulture)
@@ -1499,9 +1488,7 @@ Public Class Workflow
         Dim CR As New CultureRetriever
         S_Thread.Start(CR)
         S_Thread.Join()
-        dummyOutput = CR.Result
-
-        Return dummyOutput
+        Return CR.Result
 
     End Function
     ''' <summary>

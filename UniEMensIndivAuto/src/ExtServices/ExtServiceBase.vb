@@ -51,8 +51,7 @@ Public MustInherit Class ExtServiceBase
             Dim doc As New XPathDocument(inputFilePath)
             Dim navigator As XPathNavigator = doc.CreateNavigator()
             Dim node = navigator.SelectSingleNode(nodePath)
-            Dim bHasNode As Boolean = Not node Is Nothing
-            Return bHasNode
+            Return Not node Is Nothing
 
         Catch
             Handler.Raise(True, Err.Number, "SchemaOK-->" & Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
@@ -90,9 +89,7 @@ Public MustInherit Class ExtServiceBase
         Dim res As T = Nothing
         Using fs As New FileStream(responsePath, FileMode.Open)
 
-            Dim content As String
-            content = StreamToString(fs)
-            res = Utilities.SerializationHelper.XmlDeserialize(Of T)(content)
+            res = Utilities.SerializationHelper.XmlDeserialize(Of T)(StreamToString(fs))
 
         End Using
 

@@ -30,13 +30,11 @@ Namespace ExtServices.CarContr
         End Sub
 
         Public Overrides Function AssentiCC(ByVal inputFilePath As String) As Boolean
-            Dim nodesAssenti As XPathNodeIterator
             Dim hasAssentiCC As Boolean
 
-            nodesAssenti = GetNodesAssenti(inputFilePath)
             ' Count evaluates the whole selection. The result is True when at least one position
             ' lacks a CSC.
-            If nodesAssenti.Count > 0 Then
+            If GetNodesAssenti(inputFilePath).Count > 0 Then
                 hasAssentiCC = True
             Else
                 hasAssentiCC = False
@@ -113,12 +111,10 @@ Namespace ExtServices.CarContr
         Protected Overrides Function CaricaFileCarContr(xi As XmlInterface.UniEMensIndivAutoInterface, ByVal fileValidato As String, ByRef serviceResponsePath As String) As Boolean
             Log(LOG_LEVEL.INFO, String.Format("Inizio metodo (fileValidato={0}, serviceResponsePath={1})", fileValidato, serviceResponsePath))
             Dim esito As Boolean = True
-            Dim hasNodo As Boolean
 
             ' The service is called only if the interrogation file declares RootCall/WS_CarContr.
             ' Otherwise the result is False, which CarContrOK treats as "keep the input".
-            hasNodo = HasNode(xi.Ambiente.File_InterrogazioneCCPath, "RootCall/WS_CarContr")
-            If hasNodo Then
+            If HasNode(xi.Ambiente.File_InterrogazioneCCPath, "RootCall/WS_CarContr") Then
                 esito = CaricaFileCarContrWCF_NEW(xi, fileValidato, serviceResponsePath)
             Else
                 esito = False

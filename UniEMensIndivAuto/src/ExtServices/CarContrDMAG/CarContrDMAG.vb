@@ -414,7 +414,6 @@ Namespace ExtServices.CarContrDMAG
         ''' <remarks>Metodo generico, non specifico di un servizio</remarks>
         Public Overrides Function GetNodesAssentiCCDMAG(ByVal inputFilePath As String) As XPathNodeIterator
 
-            Dim xpn As XPathNodeIterator
             Dim xpd As XPathDocument
             Dim xpe As XPathExpression
             Dim xpnav As XPathNavigator
@@ -428,9 +427,7 @@ Namespace ExtServices.CarContrDMAG
             If xpe Is Nothing Then
                 Throw New Exception(String.Format("Il file ""{0}"" presenta errori di sintassi e/o non sembra essere un file XML valido.", System.IO.Path.GetFileName(inputFilePath)))
             End If
-            xpn = xpnav.Select(xpe)
-
-            Return xpn
+            Return xpnav.Select(xpe)
 
         End Function
 

@@ -37,9 +37,7 @@ Friend Class CarContrExEnpals
 
     Public Overrides Function HasPosSportSpet(inputFilePath As String) As Boolean
 
-        Dim bHasPosSportSpet = HasNode(inputFilePath, "/DenunceMensili/Azienda/PosSportSpet")
-
-        Return bHasPosSportSpet
+        Return HasNode(inputFilePath, "/DenunceMensili/Azienda/PosSportSpet")
 
     End Function
 
@@ -397,17 +395,15 @@ Friend Class CarContrExEnpals
             Throw New Exception(String.Format("Il file ""{0}"" presenta errori di sintassi e/o non sembra essere un file XML valido.", System.IO.Path.GetFileName(inputFilePath)))
         End If
 
-        Dim nodes As XPathNodeIterator = navigatorX.Select(cercaAssentiCC)
-        Return nodes
+        Return navigatorX.Select(cercaAssentiCC)
     End Function
 
     Public Overrides Function AssentiCCEnpals(inputFilePath As String) As Boolean
         'Inserito il controllo sugli assensi perchè nel caso non fossero
         'presenti non deve essere richiamato l'inserimento delle CC
 
-        Dim nodi As XPathNodeIterator = GetNodesAssentiCCEnpals(inputFilePath)
         ' Count evaluates the whole selection on a clone, leaving the iterator unread.
-        If nodi.Count > 0 Then Return True
+        If GetNodesAssentiCCEnpals(inputFilePath).Count > 0 Then Return True
 
         Return False
 
