@@ -7,7 +7,7 @@ using Xunit;
 namespace UniEMensIndivAuto.XmlInterface.Tests
 {
     /// <summary>
-    /// Issue 8: the rules of ForzaturaElaborazioni.GestisciForzatura and LogValErrore.Forza.
+    /// The rules of ForzaturaElaborazioni.GestisciForzatura and LogValErrore.Forza.
     /// </summary>
     public class ForzaturaTests
     {

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 3: the program starts from the command line, shows its help, rejects wrong arguments and
+''' The program starts from the command line, shows its help, rejects wrong arguments and
 ''' checks the job file against the interface schema and the protocol version before any work.
 ''' </summary>
 Public Class AvvioTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 4: a declaration is checked end to end with the collections downloaded from the vendor's
+''' A declaration is checked end to end with the collections downloaded from the vendor's
 ''' server and the contribution data of the agency's service; the run stops when the software
 ''' version or the integrity of the collections is not confirmed.
 ''' </summary>

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 9: a declaration whose root is DenunceRetributiveMensili takes the EMens branch in every
+''' A declaration whose root is DenunceRetributiveMensili takes the EMens branch in every
 ''' phase: the ControlliEMens collection's schema, stylesheets and receipts, the EMens merge of the
 ''' contribution data and the export under the _CCExport_EMens names.
 ''' </summary>

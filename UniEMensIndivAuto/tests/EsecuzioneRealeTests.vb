@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 7: in Esecuzione mode the run checks the Zippatura checkpoint and builds the file to
+''' In Esecuzione mode the run checks the Zippatura checkpoint and builds the file to
 ''' transmit: the receipt with the zipped output body embedded, encrypted, signed and zipped (.UniEM).
 ''' </summary>
 Public Class EsecuzioneRealeTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 5: the job file tells, per declaration, how it ended (schema errors, warnings, forceable
+''' The job file tells, per declaration, how it ended (schema errors, warnings, forceable
 ''' and blocking errors of the extended controls, application errors) and which files of the folder
 ''' were taken.
 ''' </summary>

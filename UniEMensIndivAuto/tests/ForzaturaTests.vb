@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 8: a declaration that ended ErroriForzabili is forced on a second run of the same job file,
+''' A declaration that ended ErroriForzabili is forced on a second run of the same job file,
 ''' whose ForzaturaElaborazioni the caller fills with the first run's outcome.
 ''' </summary>
 Public Class ForzaturaTests

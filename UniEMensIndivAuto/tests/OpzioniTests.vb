@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 10: the run options of the job file's Ambiente section and of the settings: working
+''' The run options of the job file's Ambiente section and of the settings: working
 ''' folder, output folders, messages, file log, proxy, profiling of the extended controls.
 ''' </summary>
 Public Class OpzioniTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 6: the contribution data of the other services (sport and entertainment positions,
+''' The contribution data of the other services (sport and entertainment positions,
 ''' agricultural positions asked in pages, public-administration positions through the Oracle
 ''' lookup or the registry check, the SQL source when DB2 is unavailable) are fetched, merged into
 ''' the declaration, exported, and their failures are reported.
