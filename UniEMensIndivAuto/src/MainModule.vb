@@ -387,7 +387,7 @@ Module MainModule
 
                             ' {{{ Preliminare preparazione opportunità di elaborazione
                             Dim wf As New Workflow(IXML, IsInterop)
-                            Dim le As String = String.Empty
+                            Dim fileDaValidare As String = String.Empty
                             If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' If the TCTL transformation fails, the raw input file is
                                 ' validated instead and the file is downgraded to warnings rather
@@ -395,9 +395,9 @@ Module MainModule
                                 If Not wf.ImpostaTCTL() Then
                                     IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Attenzione,, "La fase preliminare di trasformazione TCTL non è andata a buon fine: si tenta comunque la prosecuzione dell'elaborazione")
                                     ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi
-                                    le = IXML.Ambiente.File_UNIEMENSInputFilePath
+                                    fileDaValidare = IXML.Ambiente.File_UNIEMENSInputFilePath
                                 Else
-                                    le = IXML.Ambiente.File_TCTLPath
+                                    fileDaValidare = IXML.Ambiente.File_TCTLPath
                                 End If
                             End If
 
@@ -405,16 +405,16 @@ Module MainModule
                             ' }}}
 
                             ' {{{ Macro Fase 0 - Validazione File
-                            ' à valle, in le è disponibile il file da validare (DEDUCIBILE e DELEGABILE)
+                            ' à valle, in fileDaValidare è disponibile il file da validare (DEDUCIBILE e DELEGABILE)
                             If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' Validiamo il file di Input.
 
                                 Try
                                     ' On success the validated file becomes the input for the
                                     ' later phases.
-                                    If wf.ValidaOK(IIf(IsInterop, IXML.Ambiente.File_XSDUniemensIndEMensPath, IXML.Ambiente.File_XSDUniemensIndPath), le) Then
+                                    If wf.ValidaOK(IIf(IsInterop, IXML.Ambiente.File_XSDUniemensIndEMensPath, IXML.Ambiente.File_XSDUniemensIndPath), fileDaValidare) Then
                                         ' Validazione OK
-                                        IXML.Ambiente.File_ValidatedFilePath = le
+                                        IXML.Ambiente.File_ValidatedFilePath = fileDaValidare
 
                                         ' Post-Fase: Verifica Evaluation Version
                                         wf.CheckEvaluationVersion()
@@ -462,10 +462,10 @@ Module MainModule
                             ' }}}
 
                             ' {{{ Imposta Cartella di Output
-                            Dim z As String = String.Empty
-                            ' This step is not gated on RC and runs for every file. z receives the
+                            Dim percorsoOutput As String = String.Empty
+                            ' This step is not gated on RC and runs for every file. percorsoOutput receives the
                             ' output folder used by the export, security and content steps.
-                            If Not wf.ImpostaPercorsoOutput(ThisFile, z) Then
+                            If Not wf.ImpostaPercorsoOutput(ThisFile, percorsoOutput) Then
                                 IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, String.Format("Si è verificato un errore durante l'impostazione del percorso di output per ""{0}""", ThisFile.NomeFile))
                                 ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                             End If
@@ -475,7 +475,7 @@ Module MainModule
                             ' {{{ Export files for Caratteristiche Contributive
                             If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' Export failures stop the file.
-                                If Not wf.ExportCCData(z) Then
+                                If Not wf.ExportCCData(percorsoOutput) Then
                                     IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, String.Format("Si è verificato un errore durante la creazione dei file di export delle Caratteristiche Contributive per ""{0}"": l'elaborazione non può continuare.", ThisFile.NomeFile))
                                     ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End If
@@ -585,7 +585,7 @@ Module MainModule
                             ' Avvio della fase
                             If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.OKConForzatura Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' Runs only for files that reached an accepted outcome.
-                                If Not wf.SecurityOK(ThisFile, z, NowTimestamp) Then
+                                If Not wf.SecurityOK(ThisFile, percorsoOutput, NowTimestamp) Then
                                     IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, String.Format("Non è stato possibile generare il file di output per ""{0}"": l'elaborazione non può continuare.", ThisFile.NomeFile))
                                     ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End If
@@ -594,7 +594,7 @@ Module MainModule
 
                             If ThisFile.RC = XmlInterface.CodiciRitorno.OK Or ThisFile.RC = XmlInterface.CodiciRitorno.OKConForzatura Or ThisFile.RC = XmlInterface.CodiciRitorno.Avvisi Then
                                 ' Uses the same output folder and timestamp as the security step.
-                                If Not wf.ScriviContenutoUniEM(ThisFile, z, NowTimestamp) Then
+                                If Not wf.ScriviContenutoUniEM(ThisFile, percorsoOutput, NowTimestamp) Then
                                     IXML.AddMessaggioConTimestamp(XmlInterface.GravitaMessaggio.Errore,, String.Format("Non è stato possibile generare i file di contenuto per ""{0}"": l'elaborazione non può continuare.", ThisFile.NomeFile))
                                     ThisFile.RC = XmlInterface.CodiciRitorno.ErroriApplicativi
                                 End If
